@@ -247,8 +247,11 @@ Err_Handler:
 
     End Sub
 
+    ''' <summary>
+    ''' Installed only while IgnoreSslErrors is set, so every certificate is accepted.
+    ''' </summary>
     Private Function ValidationHandler(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslpolicyerrors As SslPolicyErrors) As Boolean
-        Return sslpolicyerrors = System.Net.Security.SslPolicyErrors.None
+        Return True
     End Function
     Public ReadOnly Property RemoteIP() As String
         Get

@@ -238,6 +238,7 @@ PostConnectionEventError:
                 End If
                 m_Meeting.Merge(Vars, False)
                 Vars = m_Meeting.Clone("")
+                m_LastMeetingId = sMeetId
             End If
         End SyncLock
         EventNo = IIf(EventNo = 100000, 1, EventNo + 1)

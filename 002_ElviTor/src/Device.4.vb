@@ -66,6 +66,9 @@ Partial Public Class Device
                     If TypeOf v Is IDevicePeers Then
                         RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
                     End If
+                    If TypeOf v Is IDeviceMeeting Then
+                        RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                    End If
                     v = Nothing
                 End If
             End If
@@ -93,6 +96,10 @@ Partial Public Class Device
             If TypeOf v Is IDevicePeers Then
                 RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
                 AddHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+            End If
+            If TypeOf v Is IDeviceMeeting Then
+                RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                AddHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
             End If
 
         Next
@@ -350,7 +357,7 @@ Err_Renamed:
         ' Cache entries are named with one leading character followed by an account id. Entries
         ' for accounts that are no longer cached contact sources are dropped, and the file is
         ' rewritten.
-        For Each Child In m_Cache.SubPackets
+        For Each Child In m_Cache.SubPackets.Cast(Of dbPacket).ToList
             If InStr(vContactDeviceIds, Mid(Child.Name, 2), CompareMethod.Text) = 0 Then
                 m_Cache.Remove(Child)
                 vCacheFile = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\ContactCache.zdb"

@@ -53,7 +53,7 @@ L1:
                 m_Location = New dbPacket("Location")
                 For Each o As IDevice In Accounts("IDevice")
                     Dim oProp As dbPacket = o.GetProperty("Location")
-                    If Not oProp Is Nothing Then Return oProp
+                    If Not oProp Is Nothing Then m_Location = oProp : Return oProp
                 Next
                 Return New dbPacket("Location")
             Case "AREA"

@@ -459,7 +459,7 @@ L1:
                     ResultCalls.Append(PacketClone.Clone(""))
                 Next
                 ' When several accounts succeed, HideDuration comes from the last one.
-                ResultPacket("HideDuration") = Result("HideDuration")
+                ResultPacket.Value("HideDuration") = Result("HideDuration")
                 bContinue = False
             ElseIf bContinue Then
                 Return Result
@@ -520,7 +520,7 @@ L1:
                     If Value.HasValue("Photo") Then
                         ' Photo references get the device prefix so a later lookup can be routed
                         ' to the owning account.
-                        Value("Photo") = Device.Id & ":" & Value("Photo")
+                        Value.Value("Photo") = Device.Id & ":" & Value.Value("Photo")
                     End If
 
                     ResultEntities.Append(Value)

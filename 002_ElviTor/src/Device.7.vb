@@ -298,6 +298,7 @@ Err_Renamed:
             Filter.Value("ThreadMessageId") = sThreadMessageId
             oResult = oDevice.GetMessages(Filter, iMaxRows, iPageNo)
             oMessages = oResult.Packet
+            oEntities = oMessages("Entities", True)
         Else
             'no account specified
             'search messages on all uc device accounts (UCDevice, SipDevice, RestDevice, ...)

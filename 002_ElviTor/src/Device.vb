@@ -68,7 +68,7 @@ Partial Public Class Device
         End Set
     End Property
 
-    Public Property Disabled As Boolean
+    Public Property Disabled As Boolean Implements IDevice.Disabled
         Get
             Disabled = m_Disabled
         End Get

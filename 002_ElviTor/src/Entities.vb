@@ -20,6 +20,7 @@ Public Class Entities
 
     Public Sub New(ByVal xNode As XmlElement, Optional ByVal _Session As Session = Nothing)
         MyBase.New(xNode)
+        Session = _Session
     End Sub
 
     Public Sub New()
@@ -44,7 +45,7 @@ Public Class Entities
             Case "UPDATE", "ADD"
                 ' An ADD or UPDATE without a Values element is dropped.
                 xPackets = xPacket("Values", False)
-                If xPackets Is Nothing Then
+                If xPackets Is Nothing OrElse Not xPackets.Valid Then
                     Return
                 End If
 

@@ -31,9 +31,9 @@ Implements System.IDisposable
         If sEventType = "UPDATE" Then
             ' Merge folds the "Values" subpacket into this entity. Its result is passed on as the
             ' change list, with the entity itself as the packet.
-            Dim sChanges As String = Merge(xPacket.Packet("Values"))
+            Dim sChanges As String = Merge(xPacket("Values"))
             RaiseEvent Updated(CStr(xPacket.Value("Id")), Me, sChanges)
-        ElseIf sEventType = "UPDATE" Then
+        ElseIf sEventType = "REMOVE" Then
             m_xNode = Nothing
             RaiseEvent Removed(CStr(xPacket.Value("Id")))
         End If

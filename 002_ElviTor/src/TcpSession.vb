@@ -193,7 +193,7 @@ DoReceive_Error:
                                     Exit Do
                                 End If
 
-                                sText = Mid(sDoc, 2, InStr(sDoc & " ", " ") - 2)
+                                sText = Mid(sDoc, 2, InStr(Replace(sDoc, ">", " ") & " ", " ") - 2)
 
                                 lPos = sDoc.IndexOf("</" & sText & ">", StringComparison.CurrentCultureIgnoreCase)
                                 If lPos = -1 Then Exit Do

@@ -548,7 +548,7 @@ L1:
                oValue <= DateAdd(DateInterval.Day, -2, Date.Today) Then
                     oValue = Choose(Weekday(oValue, FirstDayOfWeek.Sunday), "{{Sunday}}", "{{Monday}}", "{{Tuesday}}", "{{Wednesday}}", "{{Thursday}}", "{{Friday}}", "{{Saturday}}")
                 Else
-                    oValue = Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
+                    oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
                 End If
 
             Case "DATE2"
@@ -558,7 +558,7 @@ L1:
                 If Left(oValue, 1) = "#" Then oValue = Mid(oValue, 2)
 
                 oValue = DateSerial(Val(Mid(oValue, 1, 4)), Val(Mid(oValue, 6, 2)), Val(Mid(oValue, 9, 2)))
-                oValue = Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
+                oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
 
             Case "DIRECTION"
                 Select Case UCase(oValue)
@@ -908,27 +908,27 @@ L1:
             Case "ELVITORUI.SESSIONSTATUS", "ELVITORUI.CALLHISTORY"
                 ' These calls are late-bound. Each listed type must expose a parameterless
                 ' Translate method, or the call fails at run time.
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.SESSIONSTATUS3", "ELVITORUI.CALLHISTORY3"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.PRESENCELIST", "ELVITORUI.CALLLIST"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.PRESENCELIST3", "ELVITORUI.CALLLIST3"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.MESSAGEHISTORY", "ELVITORUI.CHAT", "ELVITORUI.CTLMESSAGE"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.MESSAGEHISTORY3", "ELVITORUI.CHAT3"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.CONTACTS", "ELVITORUI.CONTACTS3", "ELVITORUI.CALLPAGE", "ELVITORUI.CALLPAGE2"
-                c.Translate()
+                CObj(c).Translate()
             Case "UCCONFIG.CTLTOOLBAR", "ELVITORUI.PRESENCEVIEW", "ELVITORUI.PRESENCEVIEW2", "ELVITORUI.CTLTABS"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.CALLDUAL", "ELVITORUI.CALLPANEL", "ELVITORUI.CTLMENU"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.CALLITEM", "ELVITORUI.STATEBUTTON"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.CONTROLS.TRAYMENU3.CUSTOMTABCONTROL", "ELVITORUI.MENUBUTTON"
-                c.Translate()
+                CObj(c).Translate()
             Case "ELVITORUI.CTLCUSTOMCOMPOSITEDPANEL"
                 c = c
       Case "ELVITORUI.CTLMESSAGE3", "ELVITORUI.CTLMAP", "ELVITORUI.CTLRSS", "ELVITORUI.DIALDEVICE", "ELVITORUI.CTLCUSTOMBUTTON", "ELVITORUI.CTLTEXTBOXFOCUSBORDER", "ELVITORUI.PICTUREBUTTON"

@@ -85,7 +85,7 @@ ErrHandler:
 End Sub
 
 ' Get child node, optionally creating what we have to
-Public Function GetElement(ByRef xNode As XmlElement, ByVal sName As String, ByVal bCanCreate As Boolean) As XmlElement
+Public Function GetElement(ByRef xNode As XmlElement, ByVal sName As String, Optional ByVal bCanCreate As Boolean = False) As XmlElement
 
     ' Paths use "\" between levels, e.g. "a\!7\#2". "#n" is a 1-based child position, "!x" matches
     ' an "id" attribute or an "Id" child element, and anything else matches a child name; all
@@ -153,7 +153,7 @@ Public Function GetElement(ByRef xNode As XmlElement, ByVal sName As String, ByV
         sThis = Mid$(sThis, 2)
         For Each nChild In xNode.ChildNodes
             If nChild.NodeType = XmlNodeType.Element Then
-                nAttr = nChild.Attributes.Item("id")
+                nAttr = nChild.Attributes.ItemOf("id")
                 If Not nAttr Is Nothing Then
                     If String.Equals(sThis, nAttr.InnerText, StringComparison.InvariantCultureIgnoreCase) Then
                         ' this is it!

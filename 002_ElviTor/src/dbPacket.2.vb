@@ -554,6 +554,44 @@ otext:
 
     End Sub
 
+    ''' <summary>
+    ''' Copies the values of Packet into this packet. A new or different value replaces this one, a
+    ''' nested packet merges into the one of the same name or is added whole, and values that
+    ''' Packet lacks are kept. Returns the changed values as a comma list of paths, e.g.
+    ''' "State,Call\Missed", or "" when nothing changed. With bListChanges False every value is
+    ''' copied without comparing, and "" is returned.
+    ''' </summary>
+    Public Function Merge(ByVal Packet As dbPacket, Optional ByVal bListChanges As Boolean = True) As String
+        On Error GoTo L0
+        GoTo L1
+L0:
+        DealError(Err.Description & "  @  dbPacket.Merge")
+        Resume Next
+L1:
+        Dim sChanges As String = ""
+        Dim sChange As String
+        Dim xTarget As dbPacket
+        If Packet Is Nothing OrElse Packet.m_xNode Is Nothing Then Return ""
+        If m_xNode Is Nothing Then m_xNode = XmlHelper.CreateElement(Packet.Name)
+        For Each xSource As dbPacket In Packet.SubPackets
+            xTarget = SubPacket(xSource.Name)
+            If xSource.HasSubPacket() AndAlso xTarget.HasSubPacket() Then
+                For Each sChange In Split(xTarget.Merge(xSource, bListChanges), ",")
+                    If Len(sChange) > 0 Then sChanges &= "," & xSource.Name & "\" & sChange
+                Next
+            ElseIf Not bListChanges OrElse xTarget.OuterXml <> xSource.OuterXml Then
+                If xTarget.Valid Then
+                    m_xNode.ReplaceChild(XmlHelper.gxDoc.ImportNode(xSource.m_xNode, True), xTarget.m_xNode)
+                Else
+                    Append(xSource)
+                End If
+                sChanges &= "," & xSource.Name
+            End If
+        Next
+        If Not bListChanges Then Return ""
+        Return Mid(sChanges, 2)
+    End Function
+
     Public Sub Rename(ByVal sNewName As String)
         On Error GoTo L0
         GoTo L1
@@ -733,6 +771,19 @@ L1:
             Return InnerText()
         End If
     End Function
+    ''' <summary>
+    ''' Read as text, a packet gives its text, so Packet("Event") reads like Value("Event"); text
+    ''' written to Packet("Id") becomes that element's text.
+    ''' </summary>
+    Public Shared Widening Operator CType(ByVal Packet As dbPacket) As String
+        If Packet Is Nothing Then Return ""
+        Return Packet.ToString
+    End Operator
+    Public Shared Narrowing Operator CType(ByVal sText As String) As dbPacket
+        Dim Packet As New dbPacket("xml")
+        Packet.InnerText = sText
+        Return Packet
+    End Operator
     Public Function ToDate() As Date
         On Error GoTo L0
         GoTo L1
@@ -825,6 +876,69 @@ L1:
         Dim Temp As New dbPacket
         ParseJson(sJson, "", Temp)
         Return Temp
+    End Function
+
+    ''' <summary>
+    ''' Reads a JSON object, as ToJson writes it, into Packet: each "name":"value" pair becomes
+    ''' the value sParent & name, and a nested object is read under sParent & name & "\".
+    ''' Numbers, true, false and null are kept as their text. Returns the position of the
+    ''' object's closing brace.
+    ''' </summary>
+    Public Shared Function ParseJson(ByVal sJson As String, ByVal sParent As String, ByVal Packet As dbPacket) As Integer
+        On Error GoTo L0
+        GoTo L1
+L0:
+        DealError(Err.Description & "  @  dbPacket.ParseJson")
+        Resume Next
+L1:
+        Dim i As Integer = InStr(sJson, "{") + 1
+        Dim sName As String = Nothing
+        Dim sValue As String
+        Dim sChar As String
+        If i = 1 Then Return Len(sJson)
+        Do While i <= Len(sJson)
+            sChar = Mid(sJson, i, 1)
+            i += 1
+            Select Case sChar
+                Case "}"
+                    Return i - 1
+                Case "{"
+                    i += ParseJson(Mid(sJson, i - 1), sParent & sName & "\", Packet) - 1
+                    sName = Nothing
+                Case ",", ":", " ", vbTab, vbCr, vbLf
+                Case Else
+                    sValue = sChar
+                    If sChar = """" Then
+                        ' A string runs to the next quote that no backslash escapes.
+                        sValue = ""
+                        Do While i <= Len(sJson) AndAlso Mid(sJson, i, 1) <> """"
+                            sChar = Mid(sJson, i, 1)
+                            If sChar = "\" Then
+                                i += 1
+                                sChar = Mid(sJson, i, 1)
+                                If sChar = "n" Then sChar = vbLf
+                                If sChar = "t" Then sChar = vbTab
+                                If sChar = "u" Then sChar = ChrW(CInt("&H" & Mid(sJson, i + 1, 4))) : i += 4
+                            End If
+                            sValue &= sChar
+                            i += 1
+                        Loop
+                        i += 1
+                    Else
+                        Do While i <= Len(sJson) AndAlso InStr(",} " & vbTab & vbCr & vbLf, Mid(sJson, i, 1)) = 0
+                            sValue &= Mid(sJson, i, 1)
+                            i += 1
+                        Loop
+                    End If
+                    If sName Is Nothing Then
+                        sName = sValue
+                    Else
+                        Packet.Value(sParent & sName, True) = sValue
+                        sName = Nothing
+                    End If
+            End Select
+        Loop
+        Return Len(sJson)
     End Function
 #End Region
 

@@ -167,6 +167,20 @@ ErrorHandler:
         End Get
     End Property
 
+    ''' <summary>
+    ''' Orders the records in place, by the rules of dbPacket.Sort.
+    ''' </summary>
+    Public Sub Sort(ByVal sNodeName As String, Optional ByVal bAscending As Boolean = True)
+        On Error GoTo ErrorHandler
+        Dim Packet As New dbPacket
+        Packet.XmlElement = m_xNode
+        Packet.Sort(sNodeName, bAscending)
+        Exit Sub
+ErrorHandler:
+        DealError(Err.Description & "  @  dbPacketList.Sort")
+        Resume Next
+    End Sub
+
     Public Sub Add(ByVal Packet As dbPacket)
         On Error GoTo ErrorHandler
         If m_xNode Is Nothing Then

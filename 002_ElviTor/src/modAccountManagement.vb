@@ -381,6 +381,7 @@ ErrorHandler:
             Case "IDEVICECALENDAR" : Return TypeOf oObject Is IDeviceCalendar
             Case "IDEVICECONTACTS" : Return TypeOf oObject Is IDeviceContacts
             Case "IDEVICEMESSAGING" : Return TypeOf oObject Is IDeviceMessaging
+            Case "IDEVICEMEETING" : Return TypeOf oObject Is IDeviceMeeting
             Case "IDEVICECHAT" : Return TypeOf oObject Is IDeviceChat
             Case "IDEVICEPEERS" : Return TypeOf oObject Is IDevicePeers
             Case "IDEVICESOCIAL" : Return TypeOf oObject Is IDeviceSocial
