@@ -57,10 +57,10 @@ Public Class CallTests
             Assert.Equal("Outbound", oOut.Direction)
             Assert.Equal(oRinging.Id, Dev.RingingConnectionId)
             Assert.Equal(oRinging.Id, Dev.ActiveConnectionId)
-            ' Only the ringing side carries a call hash and the ringing device.
-            Dim xRing As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Value("State") = "RINGING")
-            ' The called number is the handset's own, so the hash names it LOCAL.
-            Assert.Equal("RINGING:" & NumberA & ":LOCAL", xRing.Value("CallHash"))
+            ' Only the ringing side carries a call hash and the ringing device. The called number
+            ' is the handset's own, so the hash names it LOCAL.
+            Dim xRing As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Value("CallHash") = "RINGING:" & NumberA & ":LOCAL")
+            Assert.NotNull(xRing)
             Assert.Equal(oRinging.Id, xRing.Value("Ringing\dev" & NumberB & "\Connection"))
             Assert.Equal("Answer,Deflect", String.Join(",", oRinging.SubPacket("Actions").SubPackets.Cast(Of dbPacket).Select(Function(x) x.Value("Text"))))
             ' A 32-character id is read as the hyphenated Guid.

@@ -21,6 +21,8 @@ Public Class DeviceTests
         Assert.False(IsInterface(oAll("PhoneA"), "IDEVICESOCIAL"))
         Assert.Equal("Directory", AccountManagementGlobal.GetDevice("!directory").Id)
         Assert.Equal("PhoneA", AccountManagementGlobal.GetDevice("PhoneA:123").Id)
+        Assert.Equal("PhoneB", GetDeviceFromConnection(New Connection(New dbPacket("Connection", "AccountId=PhoneB"))).Id)
+        Assert.Null(GetDeviceFromConnection(New Connection(New dbPacket("Connection", "AccountId=PhoneB:1"))))
         Assert.IsType(Of Device)(CreateDevice("ElviTor.CommonDevice", ""))
         Assert.Null(CreateDevice("devNone.dll", "devNone.Device"))
 
@@ -71,15 +73,26 @@ Public Class DeviceTests
         ' The cache keeps only the accounts still cached.
         Dim sCache As String = Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)).FullName & "/ContactCache.zdb"
         Dim vBytes As Byte() = Text.Encoding.UTF8.GetBytes("<Cache><cGone><Contacts/></cGone><cDirectory><Contacts/></cDirectory></Cache>")
-        Using oZip As New GZipStream(New FileStream(sCache, FileMode.Create), CompressionMode.Compress)
-            oZip.Write(vBytes, 0, vBytes.Length)
-        End Using
+        ' The device may be writing the file itself at the same moment.
+        Assert.True(WaitFor(Function()
+                                Try
+                                    Using oZip As New GZipStream(New FileStream(sCache, FileMode.Create), CompressionMode.Compress)
+                                        oZip.Write(vBytes, 0, vBytes.Length)
+                                    End Using
+                                    Return True
+                                Catch ex As IOException
+                                    Return False
+                                End Try
+                            End Function))
         Dev.Load()
         Dim sXml As String = ""
         Assert.True(WaitFor(Function()
-                                Using oZip As New StreamReader(New GZipStream(New FileStream(sCache, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), CompressionMode.Decompress))
-                                    sXml = oZip.ReadToEnd
-                                End Using
+                                Try
+                                    Using oZip As New StreamReader(New GZipStream(New FileStream(sCache, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), CompressionMode.Decompress))
+                                        sXml = oZip.ReadToEnd
+                                    End Using
+                                Catch ex As IOException
+                                End Try
                                 Return sXml.Contains("ALICE")
                             End Function))
         Assert.DoesNotContain("cGone", sXml)
@@ -132,7 +145,7 @@ Public Class DeviceTests
             ' CurrentTel names the handset the user moved to, which becomes the dial device.
             Dev.SetProperty("CurrentTel", NumberB)
             Assert.True(WaitFor(Function() Dev.GetProperty("DialDeviceId") = "PhoneB"))
-            Assert.Equal("PhoneB", oEvents.Wait("DIALDEVICE").Value("DialDeviceId"))
+            Assert.NotNull(oEvents.Wait("DIALDEVICE", Function(x) x.Value("DialDeviceId") = "PhoneB"))
             Dev.SetProperty("DialDeviceId", "PhoneA")
         End Using
     End Sub

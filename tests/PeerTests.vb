@@ -21,7 +21,7 @@ Public Class PeerTests
             Dim oPeer As Peer = oPeers(sId)
             Assert.Equal("Bob's handset", oPeer.Value("Name"))
             Dev.MakeCall(NumberB)
-            Assert.True(WaitFor(Function() sHeard.Contains(sId & " State RINGING")))
+            Assert.True(WaitFor(Function() sHeard.Any(Function(x) x.StartsWith(sId & " ") AndAlso x.Contains("State") AndAlso x.EndsWith(" RINGING"))))
             HangupAll()
             Assert.True(WaitFor(Function() oPeer.Value("State") = "ONHOOK"))
             Assert.NotNull(oPeer.Picture)

@@ -270,7 +270,8 @@ L1:
 
     ''' <summary>
     ''' Puts a contact found for a caller or called number on the call's Call\sTag and posts the
-    ''' update. ClassType CI keeps PostConnectionEvent from looking the same party up again.
+    ''' update, unless the call has ended or that party has changed meanwhile. ClassType CI keeps
+    ''' PostConnectionEvent from looking the same party up again.
     ''' </summary>
     Private Sub PostContactEvent(ByVal sDeviceId As String, ByVal sHostId As String, ByVal sTel As String, ByVal sTag As String, ByVal xContact As dbPacket)
         On Error GoTo L0
@@ -279,6 +280,7 @@ L0:
         DealError(Err.Description & "  @  Device.PostContactEvent")
         Resume Next
 L1:
+        If GetConnectionFromHostId(sHostId).Value("Call\" & sTag & "\Tel") <> sTel Then Exit Sub
         Dim Vars As New dbPacket("Packet")
         Dim xFound As dbPacket = xContact.Clone(sTag)
 

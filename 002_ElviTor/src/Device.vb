@@ -189,7 +189,7 @@ GoThrough:
             Next
         End SyncLock
         ' A miss here does not return Nothing, unlike GetConnection.
-        oRet = New dbPacket
+        oRet = New Connection
         Return oRet
     End Function
 

@@ -721,13 +721,24 @@ Public Class Device
     ''' Sends a ringing call on to another handset.
     ''' </summary>
     Public Function Deflect(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.Deflect
-        Return OnLeg(ConnectionId, "RINGING", Function(xLeg, oLine, xRemote)
-                                                  Dim oTarget As Device = Line(Number)
-                                                  If oTarget Is Nothing OrElse xRemote Is Nothing Then Return Unreachable(Number)
-                                                  Relink(oLine, xRemote, oTarget, oTarget.NewLeg("I", oLine.Number, xRemote.Id, "RINGING").Id, "RINGBACK")
-                                                  DropLeg(xLeg)
-                                                  Return New dbResult("SUCCESS")
-                                              End Function)
+        Return SendOn(ConnectionId, "RINGING", Number)
+    End Function
+
+    ''' <summary>
+    ''' Sends the other party on to a number without consulting, and leaves the call.
+    ''' </summary>
+    Public Function TransferBlind(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.TransferBlind
+        Return SendOn(ConnectionId, "CONNECTED", Number)
+    End Function
+
+    Private Function SendOn(ByVal ConnectionId As String, ByVal sState As String, ByVal Number As String) As dbResult
+        Return OnLeg(ConnectionId, sState, Function(xLeg, oLine, xRemote)
+                                               Dim oTarget As Device = Line(Number)
+                                               If oTarget Is Nothing OrElse xRemote Is Nothing Then Return Unreachable(Number)
+                                               Relink(oLine, xRemote, oTarget, oTarget.NewLeg("I", oLine.Number, xRemote.Id, "RINGING").Id, "RINGBACK")
+                                               DropLeg(xLeg)
+                                               Return New dbResult("SUCCESS")
+                                           End Function)
     End Function
 
     ''' <summary>
@@ -808,19 +819,6 @@ Public Class Device
                                                         Raise("CONNECTIONCOMPLETE", New dbPacket("Packet", "Id=" & xLeg.Id & ",ConsultId=" & ConsultId))
                                                         Return Connected(xLeg)
                                                     End Function)
-    End Function
-
-    ''' <summary>
-    ''' Sends the other party on to a number without consulting, and leaves the call.
-    ''' </summary>
-    Public Function TransferBlind(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.TransferBlind
-        Return OnLeg(ConnectionId, "CONNECTED", Function(xLeg, oLine, xRemote)
-                                                    Dim oTarget As Device = Line(Number)
-                                                    If oTarget Is Nothing OrElse xRemote Is Nothing Then Return Unreachable(Number)
-                                                    Relink(oLine, xRemote, oTarget, oTarget.NewLeg("I", oLine.Number, xRemote.Id, "RINGING").Id, "RINGBACK")
-                                                    DropLeg(xLeg)
-                                                    Return New dbResult("SUCCESS")
-                                                End Function)
     End Function
 
     ''' <summary>
