@@ -94,7 +94,7 @@ Public Class DeviceTests
                                 Catch ex As IOException
                                 End Try
                                 Return sXml.Contains("ALICE")
-                            End Function))
+                            End Function, 30))
         Assert.DoesNotContain("cGone", sXml)
 
         ' A failing account is reported with its name; the others are still loaded.

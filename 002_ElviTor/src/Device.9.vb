@@ -411,6 +411,8 @@ L1:
                     oDevice.CacheStop()
                 End If
             Next
+            ' A thread that Load or Unload has replaced meanwhile keeps its copy to itself.
+            If m_CacheThread <> iThread Then Exit Sub
             m_Cache = xCache
             WriteCache()
 
