@@ -5,8 +5,8 @@
 Public Class Session
     Inherits ClientTcpSession
 
-    Public Sub New(ByVal sServer As String, ByVal lPort As Long, Optional ByVal sRequestId As String = "")
-        MyBase.New(sServer, lPort, sRequestId)
+    Public Sub New(ByVal sServer As String, ByVal lPort As Long)
+        MyBase.New(sServer, lPort)
     End Sub
 
     ''' <summary>
