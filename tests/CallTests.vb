@@ -12,10 +12,16 @@ Public Class CallTests
             Assert.True(rCall.Success, rCall.OuterXml)
             Dim oRinging As Connection = Conn("Ringing")
             Assert.Equal("Inbound", oRinging.Direction)
+            ' The caller's number is found in the company directory, put on the call and posted;
+            ' the call keeps the hash and ringing device that its account's event gave it.
+            Dim xFound As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Id = oRinging.Id AndAlso x.Value("Call\CallerContact\Name") = "Alice Archer")
+            Assert.Equal("RINGING:" & NumberA & ":LOCAL", xFound.Value("CallHash"))
+            Assert.Equal("Alice Archer", Dev.GetConnection(oRinging.Id).Value("Call\CallerContact\Name"))
+            Assert.Equal("RINGING:" & NumberA & ":LOCAL", Dev.GetConnection(oRinging.Id).Value("CallHash"))
+            Assert.Equal(oRinging.HostId, Dev.GetConnection(oRinging.Id).Value("Ringing\dev" & NumberB & "\Connection"))
+            Assert.False(Dev.GetConnection(oRinging.Id).HasSubPacket("Ringing\dev"))
             Assert.True(Dev.Answer(oRinging.Id).Success)
             Assert.NotNull(Conn("Connected"))
-            ' The caller's number is found in the company directory and put on the call.
-            Assert.True(WaitFor(Function() Dev.GetConnection(oRinging.Id).Value("Call\CallerContact\Name") = "Alice Archer"))
             Assert.True(Dev.Hold(oRinging.Id).Success)
             Assert.Equal("HELD", Dev.GetConnection(oRinging.Id).State)
             Assert.True(Dev.Unhold(oRinging.Id).Success)
@@ -79,10 +85,25 @@ Public Class CallTests
             Dev.Hangup(oRinging.Id)
             ' The last call to clear carries Reset.
             Assert.NotNull(oEvents.Wait("CONNECTIONREMOVE", Function(x) x.Value("Reset") = "1"))
-            ' A cleared slot is reused before the list grows.
+            ' A cleared slot is reused before the list grows, while other calls keep the list, and
+            ' starts as a new one does: a call that rings unanswered there is logged as missed.
             Dev.MakeCall(NumberB)
+            Dim sFirst As String = Conn("Ringing").Id
+            Dev.MakeCall(NumberA)
+            Assert.True(WaitFor(Function() Dev.ConnectionsCount = 4))
+            Dev.Hangup(sFirst)
             Assert.True(WaitFor(Function() Dev.ConnectionsCount = 2))
-            Assert.Equal(1, Dev.ConnectionIndex(Conn("Ringback").Id))
+            Dim iMissed As Integer = CType(Dev.GetProperty("Log"), dbPacket).SubPackets.Cast(Of dbPacket).Count(Function(x) x.Value("Data").EndsWith("missed"))
+            Dev.MakeCall(NumberB)
+            Assert.True(WaitFor(Function() Dev.ConnectionsCount = 4))
+            Assert.Equal("RINGBACK", Dev.GetConnection(1).State)
+            Dim oAgain As Connection = Dev.GetConnection(2)
+            Assert.Equal("RINGING", oAgain.State)
+            Assert.Equal("1", oAgain.Value("Missed"))
+            Assert.True(oAgain.HasValue("Start"))
+            Dev.Hangup(oAgain.Id)
+            Assert.True(WaitFor(Function() Dev.ConnectionsCount = 2))
+            Assert.Equal(iMissed + 2, CType(Dev.GetProperty("Log"), dbPacket).SubPackets.Cast(Of dbPacket).Count(Function(x) x.Value("Data").EndsWith("missed")))
         End Using
     End Sub
 

@@ -73,12 +73,18 @@ Public Class DeviceTests
         ' The cache keeps only the accounts still cached.
         Dim sCache As String = Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)).FullName & "/ContactCache.zdb"
         Dim vBytes As Byte() = Text.Encoding.UTF8.GetBytes("<Cache><cGone><Contacts/></cGone><cDirectory><Contacts/></cDirectory></Cache>")
-        ' The device may be writing the file itself at the same moment.
+        ' The device may be writing the file itself at the same moment, so the file is put in
+        ' place whole rather than opened where the device writes: under Mono an open refused for
+        ' sharing can close another thread's file descriptor.
+        Using oZip As New GZipStream(New FileStream(sCache & ".new", FileMode.Create), CompressionMode.Compress)
+            oZip.Write(vBytes, 0, vBytes.Length)
+        End Using
         Assert.True(WaitFor(Function()
                                 Try
-                                    Using oZip As New GZipStream(New FileStream(sCache, FileMode.Create), CompressionMode.Compress)
-                                        oZip.Write(vBytes, 0, vBytes.Length)
-                                    End Using
+                                    If File.Exists(sCache & ".new") Then
+                                        File.Delete(sCache)
+                                        File.Move(sCache & ".new", sCache)
+                                    End If
                                     Return True
                                 Catch ex As IOException
                                     Return False
@@ -167,6 +173,8 @@ Public Class DeviceTests
         Assert.Equal("PhoneA:p1", Dev.Search("Contact", New dbFilter("Who", "carol")).Packet("Entities\#1").Id)
         Assert.Equal("Directory:d2", Dev.Search("Contact", New dbFilter("Telephone", "0044 20 7123 4002")).Packet("Entities\#1").Id)
         Assert.Equal("NODATA", Dev.Search("Contact", New dbFilter("Who", "nobody")).ErrorCode)
+        ' An e-mail address is looked for among the cached directory's words too.
+        Assert.Equal({"Directory:d1"}, Dev.Search("Contact", New dbFilter("Email", "alice@acme.example")).Entities.Cast(Of dbPacket).Select(Function(x) x.Id).ToArray)
 
         Dim rSave As dbResult = Dev.DoAction("CreateContact", "", New dbPacket("Contact", "Name=Gus Grey,Tel=0161 496 0555"))
         Assert.True(rSave.Success)
@@ -291,7 +299,7 @@ Public Class DeviceTests
 
         Assert.Equal(16, Dev.GetPicture("Icon16", "AMBIGUOUS").Width)
         Assert.NotNull(Dev.GetPicture("Icon32", "PhoneA"))
-        Assert.Equal(48, Dev.GetPicture("Photo.24", "Directory:d1").Height)
+        Assert.Equal(24, Dev.GetPicture("Photo.24", "Directory:d1").Height)
         ' A name alone gives a drawn picture, scaled to the size asked for.
         Assert.Equal(32, Dev.GetPicture("Photo.32", "#$#Zoe Zed").Width)
         Assert.Null(Dev.GetPicture("Photo", "PhoneA:nobody"))

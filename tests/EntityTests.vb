@@ -43,9 +43,22 @@ Public Class EntityTests
             oServer.Accept()
             Assert.True(WaitFor(Function() oSession.Connected))
             Dim oMonitored As New Entities(New dbPacket("Entities").XmlElement, oSession) With {.MonitorId = "M1"}
+            Dim sHeard As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler oMonitored.Added, Sub(sId, oEntity) sHeard.Enqueue("Added " & sId)
+            AddHandler oMonitored.Updated, Sub(sId, oEntity, sChanges) sHeard.Enqueue("Updated " & sId & " " & sChanges)
+            AddHandler oMonitored.Removed, Sub(sId) sHeard.Enqueue("Removed " & sId)
+            ' The session hands the list the notifications of its monitor, and no other's.
+            oServer.Write("<Packet><Event>ADD</Event><MonitorId>M1</MonitorId><Id>7</Id><Values><Id>7</Id><Name>Gil</Name></Values></Packet>" &
+                          "<Packet><Event>ADD</Event><MonitorId>M9</MonitorId><Id>8</Id><Values><Id>8</Id></Values></Packet>" &
+                          "<Packet><Event>UPDATE</Event><MonitorId>M1</MonitorId><Id>7</Id><Values><Name>Gill</Name></Values></Packet>" &
+                          "<Packet><Event>REMOVE</Event><MonitorId>M1</MonitorId><Id>7</Id></Packet>")
+            Assert.True(WaitFor(Function() sHeard.Count = 3))
+            Assert.Equal({"Added 7", "Updated 7 Name", "Removed 7"}, sHeard.ToArray)
             oMonitored.Dispose()
             oMonitored.Dispose()
             Assert.Equal("<Packet><Command>MonitorEnd</Command><MonitorId>M1</MonitorId></Packet>", oServer.ReadText())
+            oServer.Write("<Packet><Event>ADD</Event><MonitorId>M1</MonitorId><Id>9</Id><Values><Id>9</Id></Values></Packet>")
+            Assert.False(WaitFor(Function() sHeard.Count > 3, 1))
             oSession.Close()
         End Using
     End Sub
@@ -57,11 +70,13 @@ Public Class EntityTests
             oServer.Accept()
             Assert.True(WaitFor(Function() oSession.Connected))
             Dim oEntity As New Entity(New dbPacket("Contact", "Id=5,Name=Cy"), oSession) With {.MonitorId = "M2"}
-            Dim sLog As New List(Of String)
-            AddHandler oEntity.Updated, Sub(sId, oPacket, sChanges) sLog.Add("Updated " & sId & " " & sChanges & " " & oPacket.Value("Name"))
-            AddHandler oEntity.Removed, Sub(sId) sLog.Add("Removed " & sId)
-            oEntity.HandleEvent("UPDATE", Notice("5", "Name=Cyd"))
-            oEntity.HandleEvent("REMOVE", Notice("5", ""))
+            Dim sLog As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler oEntity.Updated, Sub(sId, oPacket, sChanges) sLog.Enqueue("Updated " & sId & " " & sChanges & " " & oPacket.Value("Name"))
+            AddHandler oEntity.Removed, Sub(sId) sLog.Enqueue("Removed " & sId)
+            ' The session hands the record the notifications of its monitor.
+            oServer.Write("<Packet><Event>UPDATE</Event><MonitorId>M2</MonitorId><Id>5</Id><Values><Name>Cyd</Name></Values></Packet>" &
+                          "<Packet><Event>REMOVE</Event><MonitorId>M2</MonitorId><Id>5</Id></Packet>")
+            Assert.True(WaitFor(Function() sLog.Count = 2))
             Assert.Equal({"Updated 5 Name Cyd", "Removed 5"}, sLog.ToArray)
             oEntity.Dispose()
             Assert.Equal("<Packet><Command>MonitorEnd</Command><MonitorId>M2</MonitorId></Packet>", oServer.ReadText())

@@ -37,8 +37,8 @@ Public Class SessionTests
             Heard.Enqueue("Data " & String.Join(",", Bytes))
         End Sub
 
-        Public Function Hears(ByVal sWhat As String) As Boolean
-            Return WaitFor(Function() Heard.Contains(sWhat))
+        Public Function Hears(ByVal sWhat As String, Optional ByVal iSeconds As Integer = 10) As Boolean
+            Return WaitFor(Function() Heard.Contains(sWhat), iSeconds)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -185,10 +185,19 @@ Public Class SessionTests
             Dim vFrame As Byte() = oServer.Read()
             Dim vMask As Byte() = vFrame.Skip(2).Take(4).ToArray
             Assert.Equal("<Packet><Command>Up</Command></Packet>", Encoding.UTF8.GetString(vFrame.Skip(6).Select(Function(b, i) CByte(b Xor vMask(i Mod 4))).ToArray))
+            ' Close sends the close frame, and nothing that the server sends after it is heard.
+            Dim oClose As Task = Task.Run(AddressOf oClient.Session.Close)
+            Assert.Equal(CByte(&H88), oServer.Read()(0))
+            Dim iHeard As Integer = oClient.Heard.Count
+            oServer.Write(New TcpSession().EncodeWS("<Packet><Event>Late</Event></Packet>"))
+            oServer.Write(New Byte() {&H88, 0})
+            Assert.True(oClose.Wait(10000))
+            Assert.False(WaitFor(Function() oClient.Heard.Count > iHeard, 1))
         End Using
-        ' A cloud server that cannot be reached fails the session.
+        ' A cloud server that cannot be reached fails the session, once the connect has given up,
+        ' which CloudSocket.Connect allows 10 s.
         Using oClient As New Client(0, TcpSession.ClientSessionType.Cloud, "c2", "ws://127.0.0.1:1/")
-            Assert.True(oClient.Hears("Response c2 FAILURE"))
+            Assert.True(oClient.Hears("Response c2 FAILURE", 15))
             Assert.True(oClient.Hears("System CONNECTIONFAILED"))
         End Using
     End Sub

@@ -407,7 +407,8 @@ Err_Handler:
             m_Queue.Dispose()
 
         End If
-        ' Cloud sessions and failed connects have no socket, so only the queue is disposed.
+        ' A cloud session closes its WebSocket; cloud sessions and failed connects have no socket.
+        If Not m_CloudSocket Is Nothing Then m_CloudSocket.Close()
         If m_Socket Is Nothing Then
             Exit Sub
         End If

@@ -5,11 +5,13 @@ Imports System.Threading
 ''' <summary>
 ''' A session's connection through a cloud server: a WebSocket to the server's URL, e.g.
 ''' "wss://cloud.example/session". Each text message is one packet, both ways; what arrives
-''' is handed to the session as a received packet, and its end closes the session.
+''' is handed to the session as a received packet, and its end closes the session. After Close
+''' nothing more reaches the session.
 ''' </summary>
 Public Class CloudSocket
     Private m_Session As TcpSession
     Private m_Socket As ClientWebSocket = Nothing
+    Private m_Closed As Boolean = False
 
     Sub New(ByVal p1 As Object)
         m_Session = p1
@@ -36,24 +38,25 @@ ErrHandler:
         Dim oMessage As New IO.MemoryStream
         Do While m_Socket.State = WebSocketState.Open
             rResult = m_Socket.ReceiveAsync(New ArraySegment(Of Byte)(vBlock), CancellationToken.None).Result
-            If rResult.MessageType = WebSocketMessageType.Close Then Exit Do
+            If rResult.MessageType = WebSocketMessageType.Close OrElse m_Closed Then Exit Do
             oMessage.Write(vBlock, 0, rResult.Count)
             If rResult.EndOfMessage Then
                 m_Session.OnReceive(UCDatabase.StringToPacket(Encoding.UTF8.GetString(oMessage.ToArray)))
                 oMessage.SetLength(0)
             End If
         Loop
-        m_Session.OnClose()
+        If Not m_Closed Then m_Session.OnClose()
         Exit Sub
 
 ErrHandler:
         DealError(Err.Description & "  @  CloudSocket.Receive")
-        m_Session.OnClose()
+        If Not m_Closed Then m_Session.OnClose()
     End Sub
 
     Public Sub Close()
         On Error GoTo ErrHandler
 
+        m_Closed = True
         m_Socket.CloseAsync(WebSocketCloseStatus.NormalClosure, "", CancellationToken.None).Wait(TimeSpan.FromSeconds(5))
         Exit Sub
 

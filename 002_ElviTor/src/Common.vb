@@ -60,8 +60,12 @@ ErrHandler:
     ''' so "ON THE PHONE" gives "On The Phone".
     ''' </summary>
     Public Function Proper(ByVal sText As String, ByVal bKeepCase As Boolean) As String
-        If bKeepCase Then Return Regex.Replace(sText & "", "\b\w", Function(m) UCase(m.Value))
-        Return StrConv(sText & "", VbStrConv.ProperCase)
+        If Not bKeepCase Then Return StrConv(sText & "", VbStrConv.ProperCase)
+        sText = sText & ""
+        For Each oMatch As Match In Regex.Matches(sText, "\b\w")
+            Mid(sText, oMatch.Index + 1, 1) = UCase(oMatch.Value)
+        Next
+        Return sText
     End Function
 
     ''' <summary>
@@ -69,7 +73,7 @@ ErrHandler:
     ''' bUpper the words are upper-cased, so searches can match them whatever their case.
     ''' </summary>
     Public Function WordsOnly(ByVal sText As String, ByVal bUpper As Boolean) As String
-        Dim sWords As String = Join(Regex.Split(sText & "", "[^\p{L}\p{N}]+").Where(Function(s) Len(s) > 0).ToArray, ",")
+        Dim sWords As String = Replace(Trim(Regex.Replace(sText & "", "[^\p{L}\p{N}]+", " ")), " ", ",")
         If bUpper Then Return UCase(sWords)
         Return sWords
     End Function

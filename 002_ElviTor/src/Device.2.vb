@@ -88,10 +88,9 @@ SetState:
 
                         ReDim Preserve Connections(i)
                         Connections(i) = New Connection
-
-                        Connections(i).Value("Start") = Now.ToUniversalTime
-                        Connections(i).Value("Missed") = "1"
                     End If
+                    Connections(i).Value("Start") = Now.ToUniversalTime
+                    Connections(i).Value("Missed") = "1"
                     If Len(Connections(i).Value("Id")) = 0 Then Connections(i).Value("Id") = GetGuid(False)
 
                     Connections(i).HostId = HostId

@@ -269,25 +269,28 @@ Err_Renamed:
             vBytes = New Byte(0) {}
             Dim xCacheX As New Global.System.Xml.XmlDocument
 
-            cFile = New FileStream(vCacheFile, FileMode.Open, FileAccess.Read, IO.FileShare.Read)
-            cZipper = New System.IO.Compression.GZipStream(cFile, CompressionMode.Decompress, False)
+            ' The cache thread writes this file under the same lock, so the two never meet on it.
+            SyncLock syncCache
+                cFile = New FileStream(vCacheFile, FileMode.Open, FileAccess.Read, IO.FileShare.Read)
+                cZipper = New System.IO.Compression.GZipStream(cFile, CompressionMode.Decompress, False)
 
-            vBytesDone = 1
-            sXml = New StringBuilder
-            While vBytesDone > 0
-                vBytes = New Byte(100000) {}
-                vBytesDone = 0
-                vBytesDone = cZipper.Read(vBytes, 0, vBytes.Length - 100)
-                ' This trims the buffer to the bytes actually read. When Read returns 0 the array
-                ' becomes empty, nothing is appended and the loop ends.
-                ReDim Preserve vBytes(vBytesDone - 1)
-                sXml.Append(Encoding.UTF8.GetString(vBytes))
-            End While
+                vBytesDone = 1
+                sXml = New StringBuilder
+                While vBytesDone > 0
+                    vBytes = New Byte(100000) {}
+                    vBytesDone = 0
+                    vBytesDone = cZipper.Read(vBytes, 0, vBytes.Length - 100)
+                    ' This trims the buffer to the bytes actually read. When Read returns 0 the array
+                    ' becomes empty, nothing is appended and the loop ends.
+                    ReDim Preserve vBytes(vBytesDone - 1)
+                    sXml.Append(Encoding.UTF8.GetString(vBytes))
+                End While
 
-            cZipper.Close()
-            cFile.Close()
+                cZipper.Close()
+                cFile.Close()
 
-            m_Cache = UCDatabase.StringToPacket(sXml.ToString)
+                m_Cache = UCDatabase.StringToPacket(sXml.ToString)
+            End SyncLock
 
         End If
 
@@ -356,24 +359,28 @@ Err_Renamed:
 
         ' Cache entries are named with one leading character followed by an account id. Entries
         ' for accounts that are no longer cached contact sources are dropped, and the file is
-        ' rewritten.
-        For Each Child In m_Cache.SubPackets.Cast(Of dbPacket).ToList
-            If InStr(vContactDeviceIds, Mid(Child.Name, 2), CompareMethod.Text) = 0 Then
-                m_Cache.Remove(Child)
-                vCacheFile = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\ContactCache.zdb"
-                If Exist(vCacheFile) Then Kill(vCacheFile)
+        ' rewritten. The entries are walked from the last, so a removal skips none. A cache thread
+        ' still running is stopped before it can put back what is dropped here.
+        SyncLock syncCache
+            For i = m_Cache.Count To 1 Step -1
+                Child = m_Cache(i)
+                If InStr(vContactDeviceIds, Mid(Child.Name, 2), CompareMethod.Text) = 0 Then
+                    m_Cache.Remove(Child)
+                    vCacheFile = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\ContactCache.zdb"
+                    If Exist(vCacheFile) Then Kill(vCacheFile)
 
-                ' Closing the GZipStream with leaveOpen False also closes this FileStream.
-                cFile = New FileStream(vCacheFile, FileMode.CreateNew)
-                cZipper = New GZipStream(cFile, CompressionMode.Compress, False)
+                    ' Closing the GZipStream with leaveOpen False also closes this FileStream.
+                    cFile = New FileStream(vCacheFile, FileMode.CreateNew)
+                    cZipper = New GZipStream(cFile, CompressionMode.Compress, False)
 
-                vBytes = System.Text.Encoding.UTF8.GetBytes(m_Cache.OuterXml)
-                cZipper.Write(vBytes, 0, vBytes.Length)
-                cZipper.Close()
-            End If
-        Next
+                    vBytes = System.Text.Encoding.UTF8.GetBytes(m_Cache.OuterXml)
+                    cZipper.Write(vBytes, 0, vBytes.Length)
+                    cZipper.Close()
+                End If
+            Next
 
-        m_CacheThread = 0
+            m_CacheThread = 0
+        End SyncLock
         If vFound Then
             ThreadPool.QueueUserWorkItem(AddressOf Async_Cache)
         End If

@@ -487,18 +487,18 @@ L1:
 
         ' Search cache
         For Each Device As IDeviceContacts In Accounts("IDeviceContacts")
-            ' Cached accounts are answered from the local cache rather than the device.
-            If IsTrue(Device.GetProperty("Cached")) Then
-                Result = SearchCache(Device.Id, sType, Filter)
-
-                ' Contains email in What property
-            ElseIf Filter.HasValue("Email") AndAlso UCase(Device.GetType.Name) <> "DEVICE" Then
-                Dim FilterClone As New dbFilter(Filter.Clone(""))
+            Dim FilterClone As dbPacket = Filter
+            ' Contains email in What property, where the cache also keeps the e-mail words
+            If Filter.HasValue("Email") AndAlso UCase(Device.GetType.Name) <> "DEVICE" Then
+                FilterClone = New dbFilter(Filter.Clone(""))
                 FilterClone("What") = FilterClone("Email")
                 FilterClone.Remove("Email")
-                Result = Device.Search(sType, FilterClone)
+            End If
+            ' Cached accounts are answered from the local cache rather than the device.
+            If IsTrue(Device.GetProperty("Cached")) Then
+                Result = SearchCache(Device.Id, sType, FilterClone)
             Else
-                Result = Device.Search(sType, Filter)
+                Result = Device.Search(sType, FilterClone)
             End If
 
             ' One successful account is enough for SUCCESS. NODATA is returned only when no

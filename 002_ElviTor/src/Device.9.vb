@@ -147,43 +147,42 @@ L1:
     End Function
 
     Public Function Answer(ByVal ConnectionId As String) As dbResult Implements IDeviceTelephony.Answer
-        Return RouteCall("Answer", ConnectionId, "Ringing")
+        Return RouteCall("Answer", ConnectionId)
     End Function
 
     Public Function Hangup(ByVal ConnectionId As String) As dbResult Implements IDeviceTelephony.Hangup
-        Return RouteCall("Hangup", ConnectionId, "")
+        Return RouteCall("Hangup", ConnectionId)
     End Function
 
     Public Function Hold(ByVal ConnectionId As String) As dbResult Implements IDeviceTelephony.Hold
-        Return RouteCall("Hold", ConnectionId, "Connected")
+        Return RouteCall("Hold", ConnectionId)
     End Function
 
     Public Function Unhold(ByVal ConnectionId As String) As dbResult Implements IDeviceTelephony.Unhold
-        Return RouteCall("Unhold", ConnectionId, "Held,HeldXfer")
+        Return RouteCall("Unhold", ConnectionId)
     End Function
 
     Public Function Deflect(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.Deflect
-        Return RouteCall("Deflect", ConnectionId, "Ringing", Number)
+        Return RouteCall("Deflect", ConnectionId, Number)
     End Function
 
     Public Function SetupTransfer(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.SetupTransfer
-        Return RouteCall("SetupTransfer", ConnectionId, "Connected", Number)
+        Return RouteCall("SetupTransfer", ConnectionId, Number)
     End Function
 
     Public Function TransferBlind(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.TransferBlind
-        Return RouteCall("TransferBlind", ConnectionId, "Connected", Number)
+        Return RouteCall("TransferBlind", ConnectionId, Number)
     End Function
 
     Public Function TransferVM(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDeviceTelephony.TransferVM
-        Return RouteCall("TransferVM", ConnectionId, "Ringing,Connected", Number)
+        Return RouteCall("TransferVM", ConnectionId, Number)
     End Function
 
     ''' <summary>
-    ''' Passes a call command to the account that owns the connection, once the connection is
-    ''' found in one of the states the command needs (any state when sStates is empty). Commands
-    ''' that take a number are refused without one.
+    ''' Passes a call command to the account that owns the connection, which judges whether the
+    ''' call's state allows it. Commands that take a number are refused without one.
     ''' </summary>
-    Private Function RouteCall(ByVal sCommand As String, ByVal ConnectionId As String, ByVal sStates As String, Optional ByVal Number As String = Nothing) As dbResult
+    Private Function RouteCall(ByVal sCommand As String, ByVal ConnectionId As String, Optional ByVal Number As String = Nothing) As dbResult
         On Error GoTo L0
         GoTo L1
 L0:
@@ -193,7 +192,7 @@ L1:
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If Number IsNot Nothing AndAlso Len(Number) = 0 Then Return New dbResult("FAILURE", "NODESTINATION")
 
-        Dim Conn As Connection = GetConnection(ConnectionId, sStates)
+        Dim Conn As Connection = GetConnection(ConnectionId, "")
         If Conn Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
 
         Dim Device As IDeviceTelephony = GetDevice(Conn)
@@ -270,8 +269,9 @@ L1:
 
     ''' <summary>
     ''' Puts a contact found for a caller or called number on the call's Call\sTag and posts the
-    ''' update, unless the call has ended or that party has changed meanwhile. ClassType CI keeps
-    ''' PostConnectionEvent from looking the same party up again.
+    ''' whole call as an update, unless the call has ended or that party has changed meanwhile, so
+    ''' the call keeps its CallHash and Ringing entries. ClassType CI keeps PostConnectionEvent from
+    ''' looking the same party up again.
     ''' </summary>
     Private Sub PostContactEvent(ByVal sDeviceId As String, ByVal sHostId As String, ByVal sTel As String, ByVal sTag As String, ByVal xContact As dbPacket)
         On Error GoTo L0
@@ -280,13 +280,16 @@ L0:
         DealError(Err.Description & "  @  Device.PostContactEvent")
         Resume Next
 L1:
-        If GetConnectionFromHostId(sHostId).Value("Call\" & sTag & "\Tel") <> sTel Then Exit Sub
-        Dim Vars As New dbPacket("Packet")
+        Dim Vars As dbPacket = GetConnectionFromHostId(sHostId).Clone("")
+        If Vars.Value("Call\" & sTag & "\Tel") <> sTel Then Exit Sub
         Dim xFound As dbPacket = xContact.Clone(sTag)
 
         xFound.Value("Tel") = sTel
         xFound.Value("DeviceId") = sDeviceId
         xFound.Value("ClassType") = "CI"
+        ' The call's actions are worked out again as it is posted.
+        Vars.Remove("Actions")
+        Vars("Call", True).Remove(sTag)
         Vars("Call", True).Append(xFound)
         PostConnectionEvent(sHostId, "UPDATE", Vars)
     End Sub
@@ -321,11 +324,13 @@ L1:
             If Len(sInitials) < 2 Then sInitials &= Left(sWord, 1)
         Next
         Dim oBitmap As New Bitmap(96, 96)
-        Using g As Graphics = Graphics.FromImage(oBitmap), oFont As New Font(FontFamily.GenericSansSerif, 32, FontStyle.Bold, GraphicsUnit.Pixel)
-            g.Clear(Color.FromArgb(255, 64 + (Math.Abs(sText.GetHashCode) Mod 128), 96, 160))
-            Dim oFormat As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-            g.DrawString(sInitials, oFont, Brushes.White, New RectangleF(0, 0, 96, 96), oFormat)
-        End Using
+        Dim objGraphics As Graphics = Graphics.FromImage(oBitmap)
+        Dim oFont As New Font(FontFamily.GenericSansSerif, 32, FontStyle.Bold, GraphicsUnit.Pixel)
+        Dim oSize As SizeF = objGraphics.MeasureString(sInitials, oFont)
+        objGraphics.Clear(Color.FromArgb(255, 64 + (Math.Abs(sText.GetHashCode) Mod 128), 96, 160))
+        objGraphics.DrawString(sInitials, oFont, Brushes.White, (96 - oSize.Width) / 2, (96 - oSize.Height) / 2)
+        objGraphics.Dispose()
+        oFont.Dispose()
         Return oBitmap
     End Function
 
@@ -341,15 +346,21 @@ L0:
 L1:
         Dim dScale As Double = iSize / Math.Max(pImage.Width, pImage.Height)
         Dim oBitmap As New Bitmap(Math.Max(1, CInt(pImage.Width * dScale)), Math.Max(1, CInt(pImage.Height * dScale)))
-        Using g As Graphics = Graphics.FromImage(oBitmap)
-            g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-            g.DrawImage(pImage, 0, 0, oBitmap.Width, oBitmap.Height)
-        End Using
+        Dim objGraphics As Graphics = Graphics.FromImage(oBitmap)
+        objGraphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+        objGraphics.DrawImage(pImage, 0, 0, oBitmap.Width, oBitmap.Height)
+        objGraphics.Dispose()
         Return oBitmap
     End Function
 #End Region
 
 #Region "Contact cache"
+    ''' <summary>
+    ''' Taken by the cache thread while it builds and writes the cache, and by Load while it prunes
+    ''' it, so that one of them at a time reads the accounts' records and writes ContactCache.zdb.
+    ''' </summary>
+    Private syncCache As Object = New Object
+
     ''' <summary>
     ''' Copies the contacts of every cached account into m_Cache, laid out as SearchCache reads it:
     ''' c&lt;AccountId&gt;\Contacts\Contact, each with an s packet holding ","-led upper-case
@@ -375,46 +386,49 @@ L1:
 
         m_CacheThread = iThread
         Do While m_CacheThread = iThread
-            xCache = m_Cache.Clone("Cache")
-            For Each oDevice As IDeviceContacts In Accounts("IDeviceContacts")
-                If IsTrue(oDevice.GetProperty("Cached")) AndAlso oDevice.CacheStart("Contact").Success Then
-                    xCache.Remove("c" & oDevice.Id)
-                    xContacts = xCache("c" & oDevice.Id & "\Contacts", True)
-                    rResult = oDevice.CacheRecord()
-                    Do While rResult.Success
-                        For Each xEntity As dbPacket In rResult.Entities
-                            xRecord = xEntity.Clone("Contact")
-                            xRecord.Remove("s")
-                            sLists = {"", "", "", ""}
-                            For Each xField As dbPacket In xRecord.SubPackets
-                                Select Case UCase(xField.Name)
-                                    Case "TEL", "MOBILE", "PHONE", "HOME", "WORK", "FAX" : iList = 0
-                                    Case "NAME", "FIRSTNAME", "LASTNAME", "CONTACTNAME", "CONTACT", "DISPLAYNAME" : iList = 1
-                                    Case "COMPANY", "COMPANYNAME", "EMAIL", "DEPARTMENT", "TITLE" : iList = 2
-                                    Case "ADDRESS", "STREET", "CITY", "TOWN", "STATE", "COUNTRY", "POSTCODE", "ZIP" : iList = 3
-                                    Case Else : Continue For
-                                End Select
-                                If iList = 0 Then
-                                    sLists(0) &= "," & DigitsOnly(xField.InnerText)
-                                ElseIf Len(WordsOnly(xField.InnerText, True)) > 0 Then
-                                    sLists(iList) &= "," & WordsOnly(xField.InnerText, True)
-                                End If
-                            Next
-                            xRecord.Value("s\Tel") = sLists(0)
-                            xRecord.Value("s\Who") = sLists(1)
-                            xRecord.Value("s\What") = sLists(2)
-                            xRecord.Value("s\Where") = sLists(3)
-                            xContacts.Append(xRecord)
-                        Next
+            SyncLock syncCache
+                ' A thread that Load or Unload has replaced meanwhile keeps its copy to itself.
+                If m_CacheThread <> iThread Then Exit Sub
+                xCache = m_Cache.Clone("Cache")
+                For Each oDevice As IDeviceContacts In Accounts("IDeviceContacts")
+                    If IsTrue(oDevice.GetProperty("Cached")) AndAlso oDevice.CacheStart("Contact").Success Then
+                        xCache.Remove("c" & oDevice.Id)
+                        xContacts = xCache("c" & oDevice.Id & "\Contacts", True)
                         rResult = oDevice.CacheRecord()
-                    Loop
-                    oDevice.CacheStop()
-                End If
-            Next
-            ' A thread that Load or Unload has replaced meanwhile keeps its copy to itself.
-            If m_CacheThread <> iThread Then Exit Sub
-            m_Cache = xCache
-            WriteCache()
+                        Do While rResult.Success
+                            For Each xEntity As dbPacket In rResult.Entities
+                                xRecord = xEntity.Clone("Contact")
+                                xRecord.Remove("s")
+                                sLists = {"", "", "", ""}
+                                For Each xField As dbPacket In xRecord.SubPackets
+                                    Select Case UCase(xField.Name)
+                                        Case "TEL", "MOBILE", "PHONE", "HOME", "WORK", "FAX" : iList = 0
+                                        Case "NAME", "FIRSTNAME", "LASTNAME", "CONTACTNAME", "CONTACT", "DISPLAYNAME" : iList = 1
+                                        Case "COMPANY", "COMPANYNAME", "EMAIL", "DEPARTMENT", "TITLE" : iList = 2
+                                        Case "ADDRESS", "STREET", "CITY", "TOWN", "STATE", "COUNTRY", "POSTCODE", "ZIP" : iList = 3
+                                        Case Else : Continue For
+                                    End Select
+                                    If iList = 0 Then
+                                        sLists(0) &= "," & DigitsOnly(xField.InnerText)
+                                    ElseIf Len(WordsOnly(xField.InnerText, True)) > 0 Then
+                                        sLists(iList) &= "," & WordsOnly(xField.InnerText, True)
+                                    End If
+                                Next
+                                xRecord.Value("s\Tel") = sLists(0)
+                                xRecord.Value("s\Who") = sLists(1)
+                                xRecord.Value("s\What") = sLists(2)
+                                xRecord.Value("s\Where") = sLists(3)
+                                xContacts.Append(xRecord)
+                            Next
+                            rResult = oDevice.CacheRecord()
+                        Loop
+                        oDevice.CacheStop()
+                    End If
+                Next
+                If m_CacheThread <> iThread Then Exit Sub
+                m_Cache = xCache
+                WriteCache()
+            End SyncLock
 
             ' Waits in steps of a second, so a reset, or the program's end, ends the thread soon.
             For i = 1 To m_CacheMins * 60
@@ -434,9 +448,9 @@ L1:
         Dim vBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(m_Cache.OuterXml)
         Dim sFolder As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData)
         Directory.CreateDirectory(sFolder)
-        Using cZipper As New GZipStream(New FileStream(sFolder & "\ContactCache.zdb", FileMode.Create), CompressionMode.Compress, False)
-            cZipper.Write(vBytes, 0, vBytes.Length)
-        End Using
+        Dim cZipper As New GZipStream(New FileStream(sFolder & "\ContactCache.zdb", FileMode.Create), CompressionMode.Compress, False)
+        cZipper.Write(vBytes, 0, vBytes.Length)
+        cZipper.Close()
     End Sub
 #End Region
 

@@ -21,6 +21,7 @@ Public Class Entities
     Public Sub New(ByVal xNode As XmlElement, Optional ByVal _Session As Session = Nothing)
         MyBase.New(xNode)
         Session = _Session
+        If Session IsNot Nothing Then Session.Follow(Me, True)
     End Sub
 
     Public Sub New()
@@ -109,6 +110,7 @@ Error_Renamed:
             Call Session.dbMonitorEnd(MonitorId)
         End If
         MonitorId = ""
+        If Session IsNot Nothing Then Session.Follow(Me, False)
         Dispose(True)
         GC.SuppressFinalize(Me)
 

@@ -24,6 +24,7 @@ Implements System.IDisposable
     Public Sub New(ByVal Packet As dbPacket, Optional ByVal _Session As Session = Nothing)
         MyBase.New(Packet.XmlElement())
         m_Session = _Session
+        If m_Session IsNot Nothing Then m_Session.Follow(Me, True)
     End Sub
     Friend Sub HandleEvent(ByVal sEventType As String, ByVal xPacket As dbPacket)
         On Error GoTo [Catch]
@@ -63,6 +64,7 @@ Implements System.IDisposable
         End If
         ' Clearing the id means a second dispose does not end the monitor again.
         MonitorId = ""
+        If m_Session IsNot Nothing Then m_Session.Follow(Me, False)
         Exit Sub
 [Catch]:  DealError(Err.Description & "  @  Entities.Dispose2")
         Resume Next

@@ -196,7 +196,11 @@ Public Class Device
                 End SyncLock
                 Dim sFile As String = Path.Combine(Path.GetDirectoryName(GetType(Device).Assembly.Location), Path.GetFileName(sRef))
                 If Len(sRef) = 0 OrElse Not File.Exists(sFile) Then Return Nothing
-                Return New Bitmap(New MemoryStream(File.ReadAllBytes(sFile)))
+                Dim oPhoto As New Bitmap(New MemoryStream(File.ReadAllBytes(sFile)))
+                ' "Photo.24" asks for the photo 24 pixels high.
+                Dim iHeight As Integer = Val(Mid(sPicture, InStr(sPicture & ".", ".") + 1))
+                If iHeight = 0 Then Return oPhoto
+                Return New Bitmap(oPhoto, Math.Max(1, oPhoto.Width * iHeight \ oPhoto.Height), iHeight)
             Case "ICON32" : Return New Bitmap(32, 32)
             Case Else : Return New Bitmap(16, 16)
         End Select
