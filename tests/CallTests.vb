@@ -65,7 +65,7 @@ Public Class CallTests
             Assert.Equal(oRinging.Id, Dev.ActiveConnectionId)
             ' Only the ringing side carries a call hash and the ringing device. The called number
             ' is the handset's own, so the hash names it LOCAL.
-            Dim xRing As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Value("CallHash") = "RINGING:" & NumberA & ":LOCAL")
+            Dim xRing As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Id = oRinging.Id AndAlso x.Value("CallHash") = "RINGING:" & NumberA & ":LOCAL")
             Assert.NotNull(xRing)
             Assert.Equal(oRinging.Id, xRing.Value("Ringing\dev" & NumberB & "\Connection"))
             Assert.Equal("Answer,Deflect", String.Join(",", oRinging.SubPacket("Actions").SubPackets.Cast(Of dbPacket).Select(Function(x) x.Value("Text"))))

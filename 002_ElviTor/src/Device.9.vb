@@ -280,18 +280,22 @@ L0:
         DealError(Err.Description & "  @  Device.PostContactEvent")
         Resume Next
 L1:
-        Dim Vars As dbPacket = GetConnectionFromHostId(sHostId).Clone("")
-        If Vars.Value("Call\" & sTag & "\Tel") <> sTel Then Exit Sub
-        Dim xFound As dbPacket = xContact.Clone(sTag)
+        ' The call is read and posted under the connections' lock, so that no account event
+        ' changes it in between.
+        SyncLock Connections.SyncRoot
+            Dim Vars As dbPacket = GetConnectionFromHostId(sHostId).Clone("")
+            If Vars.Value("Call\" & sTag & "\Tel") <> sTel Then Exit Sub
+            Dim xFound As dbPacket = xContact.Clone(sTag)
 
-        xFound.Value("Tel") = sTel
-        xFound.Value("DeviceId") = sDeviceId
-        xFound.Value("ClassType") = "CI"
-        ' The call's actions are worked out again as it is posted.
-        Vars.Remove("Actions")
-        Vars("Call", True).Remove(sTag)
-        Vars("Call", True).Append(xFound)
-        PostConnectionEvent(sHostId, "UPDATE", Vars)
+            xFound.Value("Tel") = sTel
+            xFound.Value("DeviceId") = sDeviceId
+            xFound.Value("ClassType") = "CI"
+            ' The call's actions are worked out again as it is posted.
+            Vars.Remove("Actions")
+            Vars("Call", True).Remove(sTag)
+            Vars("Call", True).Append(xFound)
+            PostConnectionEvent(sHostId, "UPDATE", Vars)
+        End SyncLock
     End Sub
 
     ''' <summary>
