@@ -42,11 +42,17 @@ Public Class DeviceTests
         xConfig.Append(UCDatabase.StringToPacket(HandsetC))
         Try
             Dim oOldB As IDevice = oAll("PhoneB")
+            Dim oOldDirectory As IDevice = oAll("Directory")
             Dev.Initialize(xConfig)
             Assert.Equal({"PhoneA", "PhoneB", "PhoneC"}, New AccountManagement().Cast(Of IDevice).Select(Function(x) x.Id).ToArray)
             Assert.NotSame(oOldB, oAll("PhoneB"))
             Assert.Equal("devUC.Directory", oAll("PhoneB").GetType.FullName)
             Assert.Null(oAll("Directory"))
+            ' What a dropped account still raises no longer reaches the device.
+            Using oEvents As New Events
+                oOldDirectory.SetProperty("Farewell", "1")
+                Assert.False(WaitFor(Function() oEvents.Items.Any(Function(x) x.Value("Changes") = "Farewell"), 1))
+            End Using
         Finally
             Dev.Initialize(Common.Settings.SubPacket("Configuration"))
             Dev.Load()

@@ -36,6 +36,8 @@ Public Class EntityTests
         Assert.Equal("4", oList.Cast(Of dbPacket).First.Id)
         oList.FastSort("Name")
         Assert.Equal("1", oList.Cast(Of dbPacket).First.Id)
+        oList.FastSort("Name", False)
+        Assert.Equal("4", oList.Cast(Of dbPacket).First.Id)
 
         ' Disposing ends the monitor on the server, once.
         Using oServer As New LoopbackServer

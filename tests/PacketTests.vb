@@ -42,8 +42,10 @@ Public Class PacketTests
         Assert.Equal("Copy", xCopy.Name)
 
         ' JSON, base64 data and serialization bring the values back.
+        xContact.Value("Note") = "Say ""hi""" & vbCrLf & vbTab & "C:\tmp"
         Dim xJson As dbPacket = dbPacket.FromJson(xContact.ToJson)
         Assert.Equal("Ann", xJson.Value("Name"))
+        Assert.Equal(xContact.Value("Note"), xJson.Value("Note"))
         Assert.Equal("42", xJson.Value("Age"))
         Dim xNested As dbPacket = dbPacket.FromJson("{""Home"": {""City"": ""Leeds\u0021"", ""Zip"": 12}, ""Ok"": true}")
         Assert.Equal("Leeds!", xNested.Value("Home\City"))
@@ -56,6 +58,13 @@ Public Class PacketTests
             oFormatter.Serialize(oStream, New dbResult("SUCCESS", xContact.Clone("")))
             oStream.Position = 0
             Assert.Equal("York", CType(oFormatter.Deserialize(oStream), dbResult)("Home\City"))
+            ' A result or packet without an element comes back as one.
+            oStream.SetLength(0)
+            oFormatter.Serialize(oStream, New dbResult())
+            oFormatter.Serialize(oStream, New dbPacket())
+            oStream.Position = 0
+            Assert.False(CType(oFormatter.Deserialize(oStream), dbResult).Success)
+            Assert.False(CType(oFormatter.Deserialize(oStream), dbPacket).Valid)
         End Using
     End Sub
 
@@ -109,6 +118,29 @@ Public Class PacketTests
         Assert.Equal("c", oRows("Name", "CY").Id)
         Assert.True(oRows.Remove("c"))
         Assert.False(oRows.Remove("c"))
+        ' Replace adds only when asked, and copies a record that another list holds.
+        oRows.Replace(New dbPacket("Row", "Id=e"), False)
+        Assert.Null(oRows("e"))
+        Dim xOther As New dbPacket("Rows")
+        xOther.Append(New dbPacket("Row", "Id=d,Name=Dot"))
+        oRows.Replace(xOther.SubPacket(1), False)
+        Assert.Equal("Dot", oRows("d").Value("Name"))
+        Assert.Equal(1, xOther.Count)
+        ' A list that changes under a For Each stops it.
+        Assert.Throws(Of InvalidOperationException)(Sub()
+                                                        For Each xRow As dbPacket In oRows
+                                                            oRows.Remove(xRow.Id)
+                                                        Next
+                                                    End Sub)
+        ' Ids and positions not yet there are made as items, an element set by path goes into the
+        ' tree, and a part sorted on its own stays in its parent.
+        Dim xHolder As New dbPacket("Holder")
+        xHolder("List\!k", True).Value("Name") = "Kay"
+        xHolder("List\#5", True).Value("Name") = "Al"
+        Assert.Equal("Kay", xHolder.Value("List\!K\Name"))
+        xHolder.XmlElement("List\#1") = New dbPacket("Row", "Id=j,Name=Jo").XmlElement
+        xHolder("List").FastSort("Name")
+        Assert.Equal("Al,Jo", String.Join(",", xHolder("List").SubPackets.Cast(Of dbPacket).Select(Function(x) x.Value("Name"))))
         Assert.False(New dbPacket().Valid)
         Assert.Equal(New dbPacket("x", "A=1"), New dbPacket("x", "A=1"))
     End Sub
@@ -119,8 +151,8 @@ Public Class PacketTests
         xUser.Value("Home\City") = "Leeds"
         xUser.Attribute("Id") = "5"
         Assert.Equal("!Id=5, Name=Ann, password=*, Home.City=Leeds", xUser.DebugOutput)
-        ' The top names go through the translator; values and nested names do not.
-        Assert.Equal("!ID=5, NAME=Ann, PASSWORD=*, HOME.City=Leeds", xUser.TranslatedDebugOutput(New Upper))
+        ' The names go through the translator, nested ones too; values do not.
+        Assert.Equal("!ID=5, NAME=Ann, PASSWORD=*, HOME.CITY=Leeds", xUser.TranslatedDebugOutput(New Upper))
         Assert.Equal(xUser.DebugOutput, xUser.TranslatedDebugOutput(Nothing))
         Assert.Equal("Leeds", UCDatabase.DebugToPacket("Home.City=Leeds, Name=Ann").Value("Home\City"))
         Assert.Equal("Leeds", UCDatabase.StringToPacket("junk<a><b>Leeds</b></a>").Value("b"))
@@ -146,6 +178,8 @@ Public Class PacketTests
         Assert.Equal("No matching items were found.", rFailure.ErrorText)
         Assert.Equal("Busy", New dbResult("FAILURE", "NOROWS", "Busy").ErrorText)
         Assert.True(New dbResult("pending").Pending)
+        Assert.False(New dbResult().Pending)
+        Assert.Equal("", New dbResult().ErrorCode)
         Dim rRows As New dbResult("SUCCESS", UCDatabase.StringToPacket("<Packet><Entities><Row><Id>1</Id><Price>5</Price></Row></Entities></Packet>"))
         Assert.Equal("1", rRows.FirstEntity.Id)
         Dim oRow As dbRow = rRows.Rows()(0)

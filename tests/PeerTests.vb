@@ -30,6 +30,12 @@ Public Class PeerTests
             Using oAlice As New Peer("PhoneB:" & NumberA, True)
                 Assert.Equal(255, oAlice.Photo.GetPixel(0, 0).A)
             End Using
+            Assert.Equal(255, New Peer("PhoneB:" & NumberA).Photo.GetPixel(0, 0).A)
+            ' The peers are enumerated as they were, whatever is added or removed meanwhile.
+            For Each oListed As Peer In oPeers
+                oPeers.Remove(oListed.Id)
+                oPeers.Add(oListed.Id)
+            Next
             Assert.True(oPeers.Remove(sId).Success)
             Assert.Equal("NOENTITY", oPeers.Remove(sId).ErrorCode)
             Assert.Null(oPeers(sId))
@@ -45,6 +51,10 @@ Public Class PeerTests
         Assert.Equal(2, PeerMonitorList(sId).Count)
         oFirst.Dispose()
         oFirst.Dispose()
+        Assert.Equal(1, PeerMonitorList(sId).Count)
+        Assert.False(PeerMonitorList(sId).PeersWithEvents.Any(Function(x) x Is oFirst))
+        ' A peer without events leaves the count alone.
+        Call New Peer(sId).Dispose()
         Assert.Equal(1, PeerMonitorList(sId).Count)
         oSecond.Dispose()
         Assert.False(PeerMonitorList.ContainsKey(sId))

@@ -95,6 +95,13 @@ Public Class ProgramTests
         Assert.Contains("<Event>ABORTED</Event>", sEvent)
         Assert.Contains("CRM", sEvent)
         Assert.Null(oSrv.GetEvent())
+        ' Another client's handle is its own: taking this client's last event leaves it set.
+        Dim oOther As New DeviceSrv
+        oSrv.SetEventId("ElviTor-E12")
+        oOther.SetEventId("ElviTor-E12b")
+        Assert.NotNull(oSrv.GetEvent())
+        Assert.True(Threading.EventWaitHandle.OpenExisting("ElviTor-E12b").WaitOne(0))
+        Assert.NotNull(oOther.GetEvent())
         ' Without the licence no device event reaches the queue.
         oSrv.MakeCall(NumberB)
         Dim sRinging As String = oSrv.GetConnectionId("Ringing")

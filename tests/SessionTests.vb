@@ -47,12 +47,13 @@ Public Class SessionTests
     End Class
 
     ''' <summary>
-    ''' A WebSocket frame as a browser sends it: text, masked.
+    ''' A WebSocket frame as a browser sends it: text, masked, with a 64-bit length past 65535 bytes.
     ''' </summary>
     Private Shared Function Masked(ByVal sText As String) As Byte()
         Dim vMask As Byte() = {1, 2, 3, 4}
         Dim vData As Byte() = Encoding.UTF8.GetBytes(sText)
-        Return New Byte() {&H81, CByte(&H80 Or vData.Length)}.Concat(vMask).Concat(vData.Select(Function(b, i) CByte(b Xor vMask(i Mod 4)))).ToArray
+        Dim vHead As Byte() = If(vData.Length > 65535, New Byte() {&H81, &HFF, 0, 0, 0, 0}.Concat(BitConverter.GetBytes(vData.Length).Reverse).ToArray, New Byte() {&H81, CByte(&H80 Or vData.Length)})
+        Return vHead.Concat(vMask).Concat(vData.Select(Function(b, i) CByte(b Xor vMask(i Mod 4)))).ToArray
     End Function
 
     <Fact>
@@ -114,11 +115,17 @@ Public Class SessionTests
             oServer.Accept()
             Assert.True(oClient.Hears("System CONNECTED"))
             Dim vFrame As Byte() = oFraming.EncryptData("<Packet><Event>Secret</Event></Packet>")
+            Dim vSecond As Byte() = oFraming.EncryptData("<Packet><Event>Second</Event></Packet>")
             oServer.Write(vFrame.Take(10).ToArray)
             Thread.Sleep(200)
-            oServer.Write(vFrame.Skip(10).Concat(oFraming.EncryptData("<Packet><Event>Second</Event></Packet>")).ToArray)
+            oServer.Write(vFrame.Skip(10).Concat(vSecond).Concat(vFrame.Take(2)).ToArray)
             Assert.True(oClient.Hears("General SECRET"))
             Assert.True(oClient.Hears("General SECOND"))
+            ' The start of a third packet is kept; the packets before it are not read again.
+            Thread.Sleep(200)
+            oServer.Write(vFrame.Skip(2).ToArray)
+            Assert.True(WaitFor(Function() oClient.Heard.Where(Function(x) x = "General SECRET").Count = 2))
+            Assert.False(WaitFor(Function() oClient.Heard.Where(Function(x) x = "General SECOND").Count > 1, 1))
             oClient.Session.Send("<Packet><Command>Reply</Command></Packet>")
             Dim vReply As Byte() = oServer.Read()
             Assert.Equal({2, 2, 2, 2}, vReply.Take(4).Select(Function(b) CInt(b)).ToArray)
@@ -134,12 +141,21 @@ Public Class SessionTests
             oClient.Session.m_Tag = "WSPACKET"
             oServer.Write(Masked("<Packet><Event>Framed</Event></Packet>"))
             Assert.True(oClient.Hears("General FRAMED"))
+            ' Two frames in one read are both decoded, and a frame past 65535 bytes, in several reads.
+            oServer.Write(Masked("<Packet><Event>One</Event></Packet>").Concat(Masked("<Packet><Event>Two</Event></Packet>")).ToArray)
+            Assert.True(oClient.Hears("General TWO"))
+            Assert.True(oClient.Hears("General ONE"))
+            oServer.Write(Masked("<Packet><Event>Long</Event><Data>" & New String("x"c, 70000) & "</Data></Packet>"))
+            Assert.True(oClient.Hears("General LONG"))
             ' The session answers in unmasked text frames; characters past ASCII go as entities.
             oClient.Session.Send("<Packet>é</Packet>")
             Dim vFrame As Byte() = oServer.Read()
             Assert.Equal(&H81, CInt(vFrame(0)))
             Assert.Equal(vFrame.Length - 2, CInt(vFrame(1)))
             Assert.Equal("<Packet>&#233;</Packet>", Encoding.ASCII.GetString(vFrame, 2, vFrame.Length - 2))
+            ' Past 65535 bytes the length takes eight bytes.
+            oClient.Session.Send(New String("y"c, 70000))
+            Assert.Equal({&H81, 127, 0, 0, 0, 0, 0, 1, &H11, &H70, AscW("y")}, oServer.Read().Take(11).Select(Function(b) CInt(b)).ToArray)
         End Using
     End Sub
 

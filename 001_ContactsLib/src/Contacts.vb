@@ -55,7 +55,7 @@ ERROR_LABEL:
 
         Common.DiagnosticsOutput(">::ConnectAsync2", "", "", "")
 
-        If m_Process IsNot Nothing Then _
+        If m_Process IsNot Nothing OrElse gwtEvent IsNot Nothing Then _
             Disconnect()
 
         ' Static keeps one id for the life of this object, so every reconnect uses the id the
@@ -132,6 +132,7 @@ ERROR_LABEL:
 
         ' A reply with ErrorCode -4 is retried once after 4 seconds; any other reply is kept.
         For i As Integer = 1 To 2
+            xRes = Nothing
             xRes = Xml2Res(m_Contacts.GetAddressBooks())
             If xRes IsNot Nothing AndAlso xRes("ErrorCode") <> "-4" Then _
                 Exit For
@@ -139,17 +140,19 @@ ERROR_LABEL:
         Next
 
 
-        ' -1 in the Login event means the process did not start; -2 means no address-book reply.
-        If xRes Is Nothing Then
+        ' -1 in the Login event means the process did not start; -2 means no address-book reply,
+        ' or a failure in its place.
+        If xRes Is Nothing OrElse Not xRes.Success Then
             xEvent = "<Event><Result>Failure</Result><ErrorCode>" & CStr(-2) & "</ErrorCode></Event>"
             GoTo COMPLETE
         End If
 
-        ' Set only after a successful connect; KeepAlive runs only while its id equals this value.
-        gId = sId
+        ' Set only after a successful connect, new for each one, since sId stays the same; KeepAlive
+        ' runs only while its id equals this value.
+        gId = sId & ":" & iAsyncRef
 
         ' One KeepAlive thread is queued per successful connect.
-        ThreadPool.QueueUserWorkItem(AddressOf KeepAlive, sId)
+        ThreadPool.QueueUserWorkItem(AddressOf KeepAlive, gId)
 
 COMPLETE:
 
@@ -186,7 +189,7 @@ NoErr:
 
         ' If the service has not created this event, OpenExisting raises, the handler resumes,
         ' wtEvent stays Nothing and the thread ends.
-        wtEvent = EventWaitHandle.OpenExisting("S-" & sId)
+        wtEvent = EventWaitHandle.OpenExisting("S-" & Split(sId, ":")(0))
         If wtEvent Is Nothing Then _
             Exit Sub
 
@@ -334,7 +337,7 @@ ERROR_LABEL:
 
 ERROR_LABEL:
         Common.DealError(Err.Description & " @ ContactsLib.SetCallback")
-        Resume Next
+        Return Connect.Contacts.ErrorCode.Failure
 
     End Function
 
@@ -440,8 +443,11 @@ ERROR_LABEL:
                 Return Connect.Contacts.ErrorCode.Failure
             Else
                 ' GetHbitmap creates a new GDI bitmap; the caller owns the handle and must delete
-                ' it.
-                Return CLng(imgBipmap.GetHbitmap)
+                ' it. The images it was made from are released here.
+                Dim hBitmap As Long = CLng(imgBipmap.GetHbitmap)
+                imgBipmap.Dispose()
+                img.Dispose()
+                Return hBitmap
             End If
         End If
 

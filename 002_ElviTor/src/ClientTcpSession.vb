@@ -255,7 +255,9 @@ Err_Handler:
     End Function
     Public ReadOnly Property RemoteIP() As String
         Get
-            Return Left(m_Socket.RemoteEndPoint.ToString, InStr(m_Socket.RemoteEndPoint.ToString & ":", ":") - 1)
+            ' A cloud session has no socket of its own.
+            If m_Socket Is Nothing Then Return ""
+            Return CType(m_Socket.RemoteEndPoint, IPEndPoint).Address.ToString
 
         End Get
     End Property

@@ -185,7 +185,9 @@ done:
                     End If
                 ElseIf Len(m_HeldConnectionId) > 0 Then
                     oConnection = GetConnection(m_HeldConnectionId)
-                    PostConnectionEvent(oConnection.Value("HostId"), oConnection.Value("State"), oConnection)
+                    If oConnection IsNot Nothing Then
+                        PostConnectionEvent(oConnection.Value("HostId"), oConnection.Value("State"), oConnection)
+                    End If
                 End If
 
             Case "CONTACTUPDATE", "CONTACTREMOVE"
@@ -234,6 +236,7 @@ done:
 
             Case "AGENTSTATEUPDATE", "AGENTGROUPUPDATE"
 
+                Packet = Packet.Clone
                 Packet.Value("DeviceId") = Packet.Value("AccountId")
                 Packet.Value("Id") = Packet.Value("AccountId") & ":" & Packet.Id
 

@@ -112,7 +112,17 @@ Partial Public Class Device
         vAccountNames = vAccountNames & ""
         For Each vValue In vAccountNames.Split(",")
             If Len(vValue) > 0 Then
+                v = Col(vValue)
                 Col.Remove(vValue)
+                ' Unhooked as one whose type changed, so nothing more of it reaches this object.
+                RemoveHandler v.DeviceEvent, AddressOf Account_DeviceEvent
+                RemoveHandler v.PendingEvent, AddressOf Account_PendingEvent
+                If TypeOf v Is IDevicePeers Then
+                    RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+                End If
+                If TypeOf v Is IDeviceMeeting Then
+                    RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                End If
             End If
         Next
         Return New dbResult("SUCCESS")
@@ -228,6 +238,7 @@ Err_Renamed:
             frm.RightToLeftLayout = m_Translate.RightToLeft
         End If
         frm.ShowDialog()
+        frm.Dispose()
 
         Return New dbResult("SUCCESS", devCommon.ConfigTemp)
 Err_Renamed:
@@ -276,6 +287,9 @@ Err_Renamed:
 
                 vBytesDone = 1
                 sXml = New StringBuilder
+                ' One decoder for the whole file keeps a character split between two reads whole.
+                Dim oUtf8 As Decoder = Encoding.UTF8.GetDecoder()
+                Dim vChars(100001) As Char
                 While vBytesDone > 0
                     vBytes = New Byte(100000) {}
                     vBytesDone = 0
@@ -283,7 +297,7 @@ Err_Renamed:
                     ' This trims the buffer to the bytes actually read. When Read returns 0 the array
                     ' becomes empty, nothing is appended and the loop ends.
                     ReDim Preserve vBytes(vBytesDone - 1)
-                    sXml.Append(Encoding.UTF8.GetString(vBytes))
+                    sXml.Append(vChars, 0, oUtf8.GetChars(vBytes, 0, vBytes.Length, vChars, 0))
                 End While
 
                 cZipper.Close()
@@ -364,7 +378,7 @@ Err_Renamed:
         SyncLock syncCache
             For i = m_Cache.Count To 1 Step -1
                 Child = m_Cache(i)
-                If InStr(vContactDeviceIds, Mid(Child.Name, 2), CompareMethod.Text) = 0 Then
+                If InStr(vContactDeviceIds, "," & Mid(Child.Name, 2) & ",", CompareMethod.Text) = 0 Then
                     m_Cache.Remove(Child)
                     vCacheFile = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\ContactCache.zdb"
                     If Exist(vCacheFile) Then Kill(vCacheFile)

@@ -199,7 +199,7 @@ L1:
         For Each Entry In Arr
             Entry = Trim(Entry)
             If Len(Entry) > 0 Then
-                Device = GetDevice("IDeviceMessaging", Entry)
+                Device = GetDevice("Message", Entry)
                 If Not Device Is Nothing Then
                     ' The id is created once and reused for every later recipient, so all of them
                     ' share one thread.
@@ -487,6 +487,8 @@ L1:
 
         ' Search cache
         For Each Device As IDeviceContacts In Accounts("IDeviceContacts")
+            ' An account whose search fails keeps no earlier account's result.
+            Result = New dbResult
             Dim FilterClone As dbPacket = Filter
             ' Contains email in What property, where the cache also keeps the e-mail words
             If Filter.HasValue("Email") AndAlso UCase(Device.GetType.Name) <> "DEVICE" Then

@@ -65,7 +65,8 @@ Partial Public Class Device
             lCount = 0
             '--
             For Each xDevice As Interfaces.IDeviceContacts In Accounts("IDeviceContacts")
-                '--
+                ' A search that fails leaves no earlier account's result to be taken for this one.
+                xResult = Nothing
                 If InStr("devUC.device,devItp.device,devNfon.device", xDevice.GetType.ToString, CompareMethod.Text) > 0 Then
                     '--
                     If bDone Then
@@ -249,7 +250,7 @@ Partial Public Class Device
                                         '--
                                         If Len(xCall.Value("Action")) <> 0 Then
                                             '--
-                                            xCall.Value("Action") = "DeviceAction(DeviceId=" & xDevice.Id & ",ConnectionId=" & xLocalConnection.Id & ",Action=" & xCall.Value("Action") & ",ContactId=" & xContact.Id
+                                            xCall.Value("Action") = "DeviceAction(DeviceId=" & xDevice.Id & ",ConnectionId=" & xLocalConnection.Id & ",Action=" & xCall.Value("Action") & ",ContactId=" & xContact.Id & ")"
                                             '--
                                             If Len(xCall.Value("Text")) = 0 Then
                                                 ' An action without its own text takes the text of
@@ -549,6 +550,7 @@ ErrorHandler:
                         Call PostConnectionEvent(xPacket.Value("ConnectionId"), xPacket.Value("State"), xPacket)
                     End If
                 Next
+                Return New dbResult("SUCCESS")
             Case Else
                 '--
                 xDevice = GetDevice(sContactId)

@@ -248,18 +248,20 @@ cError:
         DealError(Err.Description & " @ GetConnection (Index)")
         Resume Next
 GoThrough:
-        For Each ConnItem As Connection In Connections
-            If Not ConnItem Is Nothing Then
-                If Len(ConnItem.Id) > 0 Then
-                    iCount = iCount + 1
-                    If iCount = iIndex Then
-                        oConn = ConnItem.Clone("")
-                        AddCallActions(oConn)
-                        Return New Connection(oConn)
+        SyncLock Connections.SyncRoot
+            For Each ConnItem As Connection In Connections
+                If Not ConnItem Is Nothing Then
+                    If Len(ConnItem.Id) > 0 Then
+                        iCount = iCount + 1
+                        If iCount = iIndex Then
+                            oConn = ConnItem.Clone("")
+                            AddCallActions(oConn)
+                            Return New Connection(oConn)
+                        End If
                     End If
                 End If
-            End If
-        Next
+            Next
+        End SyncLock
 
         Return Nothing
     End Function

@@ -237,12 +237,14 @@ Error_Renamed:
     End Sub
 
     Public Sub FastSort(ByVal sNodeName As String, Optional ByVal bAscending As Boolean = True)
-        ' Rebuilds the list from its text and replaces m_xNode with the new element. Sorting
-        ' is by the element's text, so "10" comes before "9".
+        ' Rebuilds the list from its text and replaces m_xNode with the new element, in its
+        ' parent's tree where it has one. Sorting is by the element's text, so "10" comes before "9".
         Dim Xdoc = Linq.XDocument.Parse(m_xNode.OuterXml)
         Dim root As Linq.XElement = Xdoc.Root
         Dim Xresult = From Xnodes In Xdoc.Root.Elements Order By Xnodes.Element(sNodeName).Value
-        root.ReplaceAll(From element In Xresult Select element)
-        m_xNode = XmlHelper.StringToElement(Xdoc.ToString)
+        root.ReplaceAll(From element In If(bAscending, Xresult, Xresult.Reverse) Select element)
+        Dim xSorted As XmlElement = XmlHelper.StringToElement(Xdoc.ToString)
+        If m_xNode.ParentNode IsNot Nothing Then m_xNode.ParentNode.ReplaceChild(xSorted, m_xNode)
+        m_xNode = xSorted
     End Sub
 End Class

@@ -222,7 +222,7 @@ Error_Renamed:
             On Error Resume Next
             Dim _Photo As Bitmap = Nothing
 
-            _Photo = m_Device.GetPicture("Peer", m_MonitorId)
+            _Photo = m_Device.GetPicture("Peer", m_Id)
             If _Photo Is Nothing Then
                 ' Fallback image used when the device has no photo.
                 _Photo = My.Resources.Photo
@@ -262,10 +262,11 @@ Error_Renamed:
         On Error Resume Next
         Dim bUnmonitor As Boolean = False
 
-        ' disposedValue stops repeated calls from decrementing Count more than once.
+        ' disposedValue stops repeated calls from decrementing Count more than once. Only a Peer
+        ' created with events was counted.
         If Not Me.disposedValue Then
 
-            If Len(m_Id) > 0 Then
+            If Len(m_Id) > 0 And m_bWithEvents Then
                 SyncLock PeerMonitorList
                     Dim _PeerMonitor As PeerMonitor
 
@@ -273,6 +274,10 @@ Error_Renamed:
                         _PeerMonitor = PeerMonitorList.Item(m_Id)
 
                         _PeerMonitor.Count -= 1
+                        ' This peer leaves the list, so no more updates are merged into it.
+                        For i As Integer = 1 To UBound(_PeerMonitor.PeersWithEvents)
+                            If _PeerMonitor.PeersWithEvents(i) Is Me Then _PeerMonitor.PeersWithEvents(i) = Nothing
+                        Next
                         ' The last Peer for an Id removes the entry. Unmonitoring then happens
                         ' outside the lock.
                         If _PeerMonitor.Count <= 0 Then
@@ -290,6 +295,8 @@ Error_Renamed:
             If bUnmonitor = True Then
                 m_Device.UnmonitorPeer(m_MonitorId)
             End If
+            ' Letting go of the device ends this peer's subscription to its events.
+            m_Device = Nothing
 
         End If
         Me.disposedValue = True

@@ -18,7 +18,11 @@ eh:
     End Sub
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Return m_Dictionary.Values.GetEnumerator
+        ' The peers are copied under the lock that Add and Remove take, so the enumeration does not
+        ' see the list change.
+        SyncLock m_Dictionary
+            Return New List(Of Peer)(m_Dictionary.Values).GetEnumerator
+        End SyncLock
     End Function
 
 

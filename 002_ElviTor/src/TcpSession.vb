@@ -149,7 +149,8 @@ DoReceive_Error:
                                     ReDim m_EnBuffer(0)
                                     Exit Sub
                                 Else
-                                    iBegin = 0
+                                    ' What follows the packet is kept from here, unless another packet starts.
+                                    iBegin = iEnd + 4
                                     iEnd = 0
                                 End If
                             End If
@@ -404,7 +405,7 @@ TLSerror:
 
                 Dim bytesLen As Byte() = BitConverter.GetBytes(CUInt(iLength))
                 Array.Reverse(bytesLen)
-                sData = ChrW(&H81) + ChrW(&H7F) + ChrW(BitConverter.ToInt32(bytesLen, 0)) + ChrW((iLength)) + sData
+                sData = ChrW(&H81) + ChrW(&H7F) + New String(ChrW(0), 4) + ChrW(bytesLen(0)) + ChrW(bytesLen(1)) + ChrW(bytesLen(2)) + ChrW(bytesLen(3)) + sData
 
             ElseIf iLength > 125 Then
 
@@ -479,6 +480,7 @@ Send2_Error:
 
         Dim blMask As Boolean
         Dim iLengthData As Integer
+        Dim iStart As Integer
 
         ' MultiPart Packets are not yet supported!
 
@@ -500,26 +502,31 @@ Send2_Error:
             If m_ByteLength < 4 Then Return ""                          ' wait for the extended length
             iLengthData = m_ByteBuffer(2) * 256 + m_ByteBuffer(3)     ' 16 bit extended Payload length
             If iLengthData > (UBound(m_ByteBuffer) - 7) Then Return ""  ' wait for additional data from the client
+            iStart = 8
             byteMask = Slice(m_ByteBuffer, 4, 4)                ' MaskingKey
             byteDataRaw = Slice(m_ByteBuffer, 8, iLengthData)   ' Payload
 
         ElseIf iLengthData = 127 Then
 
             If m_ByteLength < 10 Then Return ""                         ' wait for the extended length
-            iLengthData = m_ByteBuffer(4) * 256 + m_ByteBuffer(5)     ' 63 bit extended Payload length
+            iLengthData = ((m_ByteBuffer(6) * 256 + m_ByteBuffer(7)) * 256 + m_ByteBuffer(8)) * 256 + m_ByteBuffer(9) ' 63 bit extended Payload length, low 32 bits
             If iLengthData > (UBound(m_ByteBuffer) - 13) Then Return "" ' wait for additional data from the client
+            iStart = 14
             byteMask = Slice(m_ByteBuffer, 10, 4)                ' MaskingKey
             byteDataRaw = Slice(m_ByteBuffer, 14, iLengthData)   ' Payload
 
         Else
 
             If iLengthData > (UBound(m_ByteBuffer) - 5) Then Return ""  ' wait for additional data from the client
+            iStart = 6
             byteMask = Slice(m_ByteBuffer, 2, 4)                ' MaskingKey
             byteDataRaw = Slice(m_ByteBuffer, 6, iLengthData)   ' Payload
 
         End If
 
-        m_ByteLength = 0
+        ' The frame leaves the buffer; the bytes after it begin the next frame, decoded in turn.
+        m_ByteLength -= iStart + iLengthData
+        Array.Copy(m_ByteBuffer, iStart + iLengthData, m_ByteBuffer, 0, m_ByteLength)
 
         Dim counter As Integer = 0
         Dim text As New System.Text.StringBuilder()
@@ -534,7 +541,7 @@ Send2_Error:
             Next
         End If
 
-        Return text.ToString()
+        Return text.ToString() & DecodeWS(m_ByteBuffer, 0)
 
 DecodeWS_Resume:
 
@@ -548,9 +555,9 @@ DecodeWS_Error:
 
     End Function
 
-    Private Function Slice(ByVal data As Byte(), ByVal startPos As Integer, Optional Length As Integer = 1) As Byte()
+    Private Function Slice(ByVal data As Byte(), ByVal startPos As Integer, Optional Length As Integer = -1) As Byte()
 
-        If Length = 1 Then Length = data.Length - startPos
+        If Length = -1 Then Length = data.Length - startPos
 
         If Length > data.Length Then Length = data.Length
 

@@ -68,7 +68,7 @@ Public Sub CopyElement(ByVal nDest As XmlElement, ByVal nSource As XmlElement)
             ' Imported because nodes from another document cannot be appended directly.
             nDest.AppendChild(gxDoc.ImportNode(nChild, True))
         ElseIf (nChild.NodeType = XmlNodeType.Text) Then
-            nDest.InnerText = nSource.InnerText
+            nDest.AppendChild(gxDoc.ImportNode(nChild, True))
         End If
     Next
     ' set all attributes
@@ -151,6 +151,7 @@ Public Function GetElement(ByRef xNode As XmlElement, ByVal sName As String, Opt
     ElseIf (Left$(sThis, 1) = "!") Then
         ' child id search
         sThis = Mid$(sThis, 2)
+        bSearchId = True
         For Each nChild In xNode.ChildNodes
             If nChild.NodeType = XmlNodeType.Element Then
                 nAttr = nChild.Attributes.ItemOf("id")
@@ -191,7 +192,10 @@ createit:
     If bSearchId Then
         ' must create at this level
         nChild = CreateElement("item")
-        CType(nChild, XmlElement).SetAttribute("id", Mid$(sThis, 2))
+        CType(nChild, XmlElement).SetAttribute("id", sThis)
+    ElseIf (Left$(sThis, 1) = "#") Then
+        ' a position past the end adds one more item
+        nChild = CreateElement("item")
     Else
         nChild = CreateElement(sThis)
     End If

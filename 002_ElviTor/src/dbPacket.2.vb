@@ -45,8 +45,8 @@ Partial Public Class dbPacket
     End Sub
     <Security.Permissions.SecurityPermission(Security.Permissions.SecurityAction.Demand, SerializationFormatter:=True)> _
     Public Sub GetObjectData(info As SerializationInfo, context As StreamingContext) Implements ISerializable.GetObjectData
-        ' A packet with no element writes no "XML" value.
-        If m_xNode IsNot Nothing Then info.AddValue("XML", m_xNode.OuterXml)
+        ' A packet with no element writes empty text, read back as no element.
+        info.AddValue("XML", OuterXml)
     End Sub
 #End Region
 
@@ -203,7 +203,8 @@ L1:
             ' Only leaf children are written. Attributes and nested packets are left out.
             If oPacket.Count > 0 Then Continue For
 
-            sJson &= """" & oPacket.Name & """" & ":" & """" & oPacket.ToString & """" & ", "
+            ' Backslashes, quotes and line breaks in the value are escaped as ParseJson reads them.
+            sJson &= """" & oPacket.Name & """" & ":" & """" & Replace(Replace(Replace(Replace(Replace(oPacket.ToString, "\", "\\"), """", "\"""), vbCr, "\u000d"), vbLf, "\n"), vbTab, "\t") & """" & ", "
         Next
         ' With no leaf children, trimming two characters from "{   " leaves "{ ", giving "{ }".
         sJson = Left(sJson, Len(sJson) - 2) & "}"
@@ -231,7 +232,7 @@ L1:
         Dim oPacket As dbPacket
         For Each oPacket In SubPackets
             If oPacket.Count > 0 Then
-                Output = Output & oPacket.DebugOutput(sParent & tTranslate.Translate(oPacket.Name) & ".") & ", "
+                Output = Output & oPacket.TranslatedDebugOutput(tTranslate, sParent & tTranslate.Translate(oPacket.Name) & ".") & ", "
             ElseIf UCase(oPacket.Name) = "PASSWORD" Then
                 Output = Output & sParent & tTranslate.Translate(oPacket.Name) & "=" & "*" & ", "
             Else
@@ -458,7 +459,7 @@ L1:
         Dim bSortByInnerText As Boolean = (UCase(sNodeName) = "INNERTEXT")
         Dim bSortByInnerNumber As Boolean = (UCase(sNodeName) = "INNERNUMBER")
         Dim n1 As System.Xml.XmlNode
-        Dim n2 As System.Xml.XmlElement
+        Dim n2 As System.Xml.XmlNode
         While bDone And cycle < 500
             bDone = False
             cycle = cycle + 1
@@ -480,7 +481,7 @@ L1:
                     ElseIf n2 Is Nothing Then
                         bRemove = (Len(n1.InnerText) > 0)
                     ElseIf n1.NodeType <> Xml.XmlNodeType.Element Then
-                    ElseIf n1.NodeType <> Xml.XmlNodeType.Element Then
+                    ElseIf n2.NodeType <> Xml.XmlNodeType.Element Then
                     ElseIf bSortByInnerNumber Then
                         ' Values are read with Val. When both sides are non-numeric, the
                         ' case-insensitive text comparison is used instead. Otherwise a
@@ -547,8 +548,10 @@ otext:
             ' Replace source content to effectively re-order
             root.ReplaceAll(From q In query Select q)
 
-            ' Create the sorted packet
-            m_xNode = XmlHelper.StringToElement(xDoc.ToString())
+            ' Create the sorted packet, in its parent's tree where it has one
+            Dim xSorted As System.Xml.XmlElement = XmlHelper.StringToElement(xDoc.ToString())
+            If m_xNode.ParentNode IsNot Nothing Then m_xNode.ParentNode.ReplaceChild(xSorted, m_xNode)
+            m_xNode = xSorted
         Catch ex As Exception
         End Try
 
@@ -740,7 +743,8 @@ L1:
             If Len(sPacket) = 0 Then
                 m_xNode = value
             Else
-                SubPacket(sPacket, True).m_xNode = value
+                Dim xOld As System.Xml.XmlElement = SubPacket(sPacket, True).m_xNode
+                xOld.ParentNode.ReplaceChild(XmlHelper.gxDoc.ImportNode(value, True), xOld)
             End If
         End Set
     End Property

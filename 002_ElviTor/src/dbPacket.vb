@@ -386,11 +386,9 @@ ErrorHandler:
     m_packet = UCDatabase.StringToPacket(info.GetString("XML"))
   End Sub
   Public Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
-    ' Only a valid packet is written, under the key "XML" that the deserializing constructor
-    ' reads.
-    If Not m_packet Is Nothing AndAlso m_packet.Valid Then
-      info.AddValue("XML", m_packet.OuterXml)
-    End If
+    ' The packet is written under the key "XML" that the deserializing constructor reads; a
+    ' missing or invalid packet as empty text.
+    info.AddValue("XML", OuterXml)
   End Sub
   Public Overrides Function ToString() As String
     On Error GoTo ErrorHandler
@@ -461,6 +459,8 @@ ErrorHandler:
   End Property
   Default Public ReadOnly Property Value(ByVal sField As String, Optional ByVal oDefault As Object = Nothing) As Object
     Get
+      ' Without a packet every field is missing, as in an empty packet.
+      If m_packet Is Nothing Then Return If(oDefault, "")
       Return m_packet.Value(sField, oDefault)
     End Get
   End Property

@@ -218,16 +218,16 @@ ErrorHandler:
                 m_xId = XmlHelper.GetElement(m_xItem, "Id")
                 If m_xId IsNot Nothing Then
                     If UCase(m_xId.InnerText) = sid Then
-                        ' The match is replaced by Packet.XmlElement itself, while the append
-                        ' below inserts a clone.
-                        m_xNode.ReplaceChild(Packet.XmlElement, m_xItem)
+                        ' The match is replaced by a clone, as the append below inserts one, so
+                        ' another list holding Packet keeps it.
+                        m_xNode.ReplaceChild(Packet.XmlElement.Clone, m_xItem)
                         ' Leaving the SyncLock block by Exit Sub still releases the lock.
                         Exit Sub
                     End If
                 End If
             End While
             '没找到
-            m_xNode.AppendChild(Packet.XmlElement.Clone)
+            If bAdd Then m_xNode.AppendChild(Packet.XmlElement.Clone)
 
         End SyncLock
 
@@ -308,8 +308,10 @@ ErrorHandler:
         Get
             On Error GoTo ErrorHandler
             If m_TotCount <> m_xList.Count Then
+                On Error GoTo 0
                 Throw New System.InvalidOperationException("Collection has changed during enumeration.")
             ElseIf m_Position >= m_TotCount Then
+                On Error GoTo 0
                 Throw New System.InvalidOperationException("Enumeration value is invalid.")
             ElseIf m_Type = "ROW" Then
                 Current = New dbRow(m_xList(m_Position))
@@ -329,6 +331,8 @@ ErrorHandler:
             ' With no node the function returns its default, False, so enumeration is empty.
             Exit Function
         ElseIf m_TotCount <> m_xList.Count Then
+            ' The handler is switched off so the caller's For Each stops with this error.
+            On Error GoTo 0
             Throw New System.InvalidOperationException("Collection has changed during enumeration.")
         End If
         ' m_Position starts at -1, so the first call examines index 0. Non-element nodes and names

@@ -21,7 +21,7 @@ Public Class DeviceSrv
 
 
     Private qEvents As New Queue(Of String)
-    Private Shared gwhEvent As EventWaitHandle = Nothing
+    Private gwhEvent As EventWaitHandle = Nothing
 
     Public Sub SetEventId(ByVal sId As Object)
         On Error GoTo ErrorHandler
@@ -35,9 +35,10 @@ Public Class DeviceSrv
 
         Dim sLicense = m_Device.GetProperty("License")
 
-        ' The handle is named so another process can open it by the same id. It is Shared, so the
-        ' last SetEventId call on any instance replaces it for all of them. ManualReset keeps it
+        ' The handle is named so another process can open it by the same id. Each instance keeps
+        ' its own, beside its own queue, and closes the one it had before. ManualReset keeps it
         ' signalled until GetEvent drains the queue.
+        If gwhEvent IsNot Nothing Then gwhEvent.Close()
         gwhEvent = New EventWaitHandle(False, EventResetMode.ManualReset, sId)
 
         ' Both sides are wrapped in commas so only an exact "CRM" or "OPERATOR" licence matches.
@@ -70,9 +71,12 @@ ErrorHandler:
 
         If xEvent Is Nothing Then Exit Sub
 
-        ' Enqueue before Set, so a waiter woken by the handle always finds at least this event.
-        qEvents.Enqueue(xEvent.OuterXml)
-        If gwhEvent IsNot Nothing Then gwhEvent.Set()
+        ' Enqueue before Set, so a waiter woken by the handle always finds at least this event. The
+        ' queue's lock keeps GetEvent from resetting the handle in between.
+        SyncLock qEvents
+            qEvents.Enqueue(xEvent.OuterXml)
+            If gwhEvent IsNot Nothing Then gwhEvent.Set()
+        End SyncLock
 
         Exit Sub
 ErrorHandler:
@@ -96,18 +100,20 @@ ErrorHandler:
     Public Function GetEvent() As String
         On Error GoTo ErrorHandler
 
-        ' Returns Nothing when the queue is empty, whether or not the handle is still set.
-        If qEvents.Count = 0 Then Return Nothing
+        SyncLock qEvents
+            ' Returns Nothing when the queue is empty, whether or not the handle is still set.
+            If qEvents.Count = 0 Then Return Nothing
 
-        Dim sEvent = qEvents.Dequeue
+            Dim sEvent = qEvents.Dequeue
 
-        ' The handle is reset only once the last event is taken. While events remain it stays
-        ' signalled, so a waiter keeps reading.
-        If qEvents.Count = 0 Then
-            gwhEvent.Reset()
-        End If
+            ' The handle is reset only once the last event is taken. While events remain it stays
+            ' signalled, so a waiter keeps reading.
+            If qEvents.Count = 0 Then
+                gwhEvent.Reset()
+            End If
 
-        Return sEvent
+            Return sEvent
+        End SyncLock
 
         Exit Function
 ErrorHandler:
@@ -401,6 +407,7 @@ End Module
 Public Class AccountManagement
     Implements IEnumerable
     Dim m_Interface As String = Nothing
+    Private Shared m_SyncRoot As New Object
 
     Public Sub New()
     End Sub
@@ -410,9 +417,9 @@ Public Class AccountManagement
 
     Public ReadOnly Property SyncRoot() As Object
         Get
-            ' ReDim Preserve in Add replaces the array, so the object returned here after an Add
-            ' is different from the one returned before it.
-            Return m_Accounts.SyncRoot
+            ' One object for every collection, which stays while ReDim Preserve in Add replaces
+            ' the array.
+            Return m_SyncRoot
         End Get
     End Property
 
@@ -481,7 +488,7 @@ ErrorHandler:
         Dim iResult As dbResult = acct.Initialize(pConfig)
 
         Dim L As Integer
-        SyncLock m_Accounts.SyncRoot
+        SyncLock m_SyncRoot
             ' The first Add gets index 1, because slot 0 already exists.
             L = UBound(m_Accounts) + 1
             ReDim Preserve m_Accounts(L)
@@ -564,7 +571,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         sId = UCase(sId)
-        SyncLock m_Accounts.SyncRoot
+        SyncLock m_SyncRoot
             ' Every account with a matching id is changed, not just the first one found.
             For i = 1 To UBound(m_Accounts)
                 If Not m_Accounts(i) Is Nothing _
@@ -592,7 +599,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         sId = UCase(sId)
-        SyncLock m_Accounts.SyncRoot
+        SyncLock m_SyncRoot
             For i = 1 To UBound(m_Accounts)
                 If Not m_Accounts(i) Is Nothing _
                         AndAlso UCase(m_Accounts(i).Id) = sId Then
