@@ -8,6 +8,7 @@ Public Class CallTests
     <Fact>
     Public Sub E5_CallAnswerHoldHangupWithCallerIdentified()
         Using oEvents As New Events
+            Dev.GetDevice("Directory").SetProperty("ActivityShow", "1")
             Dim rCall As dbResult = Dev.MakeCall(NumberB)
             Assert.True(rCall.Success, rCall.OuterXml)
             Dim oRinging As Connection = Conn("Ringing")
@@ -15,6 +16,9 @@ Public Class CallTests
             ' The caller's number is found in the company directory, put on the call and posted;
             ' the call keeps the hash and ringing device that its account's event gave it.
             Dim xFound As dbPacket = oEvents.Wait("CONNECTIONUPDATE", Function(x) x.Id = oRinging.Id AndAlso x.Value("Call\CallerContact\Name") = "Alice Archer")
+            Dev.GetDevice("Directory").SetProperty("ActivityShow", "0")
+            ' The directory's own actions on the caller are whole DeviceAction calls.
+            Assert.Contains(xFound("Call\CallerContact\Actions").SubPackets.Cast(Of dbPacket), Function(x) x.Value("Action") Like "DeviceAction(*,Action=Dial,ContactId=*)")
             Assert.Equal("RINGING:" & NumberA & ":LOCAL", xFound.Value("CallHash"))
             Assert.Equal("Alice Archer", Dev.GetConnection(oRinging.Id).Value("Call\CallerContact\Name"))
             Assert.Equal("RINGING:" & NumberA & ":LOCAL", Dev.GetConnection(oRinging.Id).Value("CallHash"))

@@ -75,6 +75,9 @@ Public Class ProgramTests
         Dev.SetProperty("Translation", New Translation(gAppDisplayName, "Hebrew"))
         WhenShown(Sub(frm)
                       bRightToLeft = frm.RightToLeft = RightToLeft.Yes AndAlso frm.RightToLeftLayout
+                      ' XML that does not parse keeps the dialog open.
+                      frm.Controls("sXML").Text = "<Configuration><Caption>Lost"
+                      CType(frm.Controls("OK"), Button).PerformClick()
                       frm.Controls("sXML").Text = "<Configuration><Caption>Lost</Caption></Configuration>"
                       CType(frm.Controls("Cancel"), Button).PerformClick()
                   End Sub)

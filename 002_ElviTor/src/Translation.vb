@@ -315,7 +315,7 @@ L1:
 
         If Right("xxx" & sWork, 3) = "..." Then
             sWork = Left(sWork, Len(sWork) - 3)
-            sPost = "..."
+            sPost = "..." & sPost
         End If
 
         ' Brackets are moved out only when they enclose the whole phrase.
@@ -542,10 +542,10 @@ L1:
 
                 If oValue.Date = Date.Today Then
                     oValue = "{{Today}}"
-                ElseIf oValue = DateAdd(DateInterval.Day, -1, Date.Today) Then
+                ElseIf oValue.Date = DateAdd(DateInterval.Day, -1, Date.Today) Then
                     oValue = "{{Yesterday}}"
-                ElseIf oValue >= DateAdd(DateInterval.Day, -7, Date.Today) And
-               oValue <= DateAdd(DateInterval.Day, -2, Date.Today) Then
+                ElseIf oValue.Date >= DateAdd(DateInterval.Day, -7, Date.Today) And
+               oValue.Date <= DateAdd(DateInterval.Day, -2, Date.Today) Then
                     oValue = Choose(Weekday(oValue, FirstDayOfWeek.Sunday), "{{Sunday}}", "{{Monday}}", "{{Tuesday}}", "{{Wednesday}}", "{{Thursday}}", "{{Friday}}", "{{Saturday}}")
                 Else
                     oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
@@ -820,9 +820,9 @@ L1:
             End If
 
             ' Types from the ELVITORUI namespace are still translated themselves above, but their
-            ' children are not walked. The "x" pads short type names so Left always has 11
+            ' children are not walked. The "x" pads short type names so Left always has 10
             ' characters.
-            If UCase(Left(ctl.GetType.ToString & "x", 11)) = "ELVITORUI." Then
+            If UCase(Left(ctl.GetType.ToString & "x", 10)) = "ELVITORUI." Then
                 'Skip the program's own controls
             Else
                 Select Case UCase(ctl.GetType.Name)
@@ -1050,11 +1050,11 @@ L1:
             Return Translate("Yesterday")
         ElseIf dDT.Date = DateAdd(DateInterval.Day, 1, Date.Today) Then
             Return Translate("Tomorrow")
-        ElseIf dDT >= DateAdd(DateInterval.Day, -7, Date.Today) And
-           dDT <= DateAdd(DateInterval.Day, -2, Date.Today) Then
+        ElseIf dDT.Date >= DateAdd(DateInterval.Day, -7, Date.Today) And
+           dDT.Date <= DateAdd(DateInterval.Day, -2, Date.Today) Then
             Return Translate(Choose(Weekday(dDT, FirstDayOfWeek.Sunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"))
-        ElseIf dDT >= DateAdd(DateInterval.Day, 2, Date.Today) And
-           dDT <= DateAdd(DateInterval.Day, 7, Date.Today) Then
+        ElseIf dDT.Date >= DateAdd(DateInterval.Day, 2, Date.Today) And
+           dDT.Date <= DateAdd(DateInterval.Day, 7, Date.Today) Then
             Return Translate(Choose(Weekday(dDT, FirstDayOfWeek.Sunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"))
         End If
 
@@ -1211,6 +1211,7 @@ L1:
             oResponse.Value("Usage", Nothing) = _rdr("Usage")
             oResponse.Value("Notes", Nothing) = _rdr("Notes")
         End If
+        _rdr.Close()
         _cmd.Dispose()
 
         Return oResponse

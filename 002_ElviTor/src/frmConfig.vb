@@ -25,8 +25,9 @@ Friend Class frmConfig
     Private Sub OK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles OK.Click
         On Error GoTo [Catch]
 
-        ' A packet holding only the caption is set first. If the text fails to parse, that packet
-        ' remains and the dialog still closes with OK.
+        ' Text that does not parse keeps the dialog open and the configuration as it was.
+        If XmlHelper.StringToElement(sXML.Text) Is Nothing Then Exit Sub
+        ' A packet holding only the caption is set first, then the edited one.
         devCommon.ConfigTemp = New dbPacket
         devCommon.ConfigTemp.Value("Caption") = "UC"
         devCommon.ConfigTemp = New dbPacket(XmlHelper.StringToElement(sXML.Text))
