@@ -6,7 +6,7 @@ Public Class CallTests
     End Sub
 
     <Fact>
-    Public Sub E5_CallAnswerHoldHangupWithCallerIdentified()
+    Public Sub CallAnswerHoldHangupWithCallerIdentified()
         Using oEvents As New Events
             Dev.GetDevice("Directory").SetProperty("ActivityShow", "1")
             Dim rCall As dbResult = Dev.MakeCall(NumberB)

@@ -53,13 +53,13 @@ Public Class ContactsLibTests
     End Function
 
     <Fact>
-    Public Sub C1_C4_ConnectStartsTheServiceAndLogsInThroughTheNativeCallback()
+    Public Sub ConnectStartsTheServiceAndLogsInThroughTheNativeCallback()
         Assert.Equal(0, m_Service.SetCallbackResult)
         Assert.Equal("<Event><Result>Success</Result></Event>", m_Service.Reply(1, m_Service.LoginRef))
     End Sub
 
     <Fact>
-    Public Sub C5_AddressBooksAndActionsAreCopiedIntoTheCallersBuffer()
+    Public Sub AddressBooksAndActionsAreCopiedIntoTheCallersBuffer()
         Dim pBuffer As IntPtr = Buffer(4096)
         Dim iLength As Integer = m_Service.Contacts.GetAddressBooks(pBuffer.ToInt64)
         Dim xBooks As dbPacket = UCDatabase.StringToPacket(Marshal.PtrToStringUni(pBuffer, iLength))
@@ -76,7 +76,7 @@ Public Class ContactsLibTests
     End Sub
 
     <Fact>
-    Public Sub C6_SearchAndActionsAnswerThroughTheCallback()
+    Public Sub SearchAndActionsAnswerThroughTheCallback()
         Dim iSearch As Integer = m_Service.Contacts.SearchAsync("", "<Filter><Who>dan</Who></Filter>")
         Dim xFound As dbPacket = UCDatabase.StringToPacket(m_Service.Reply(3, iSearch))
         Assert.Equal("Directory:d3", xFound.Value("Entities\#1\Id"))
@@ -90,7 +90,7 @@ Public Class ContactsLibTests
     End Sub
 
     <Fact>
-    Public Sub C7_C8_StateAndPictures()
+    Public Sub StateAndPictures()
         Assert.Equal(0, m_Service.Contacts.SetState(1, 1, 0))
         Dim hPhoto As Long = m_Service.Contacts.GetPicture(48, "Directory:d1")
         Assert.NotEqual(0L, hPhoto)
@@ -100,7 +100,7 @@ Public Class ContactsLibTests
     End Sub
 
     <Fact>
-    Public Sub C3_DisconnectLeavesNothingToCallUntilConnectedAgain()
+    Public Sub DisconnectLeavesNothingToCallUntilConnectedAgain()
         Assert.Equal(0, m_Service.Contacts.Disconnect())
         Assert.Equal(-2, m_Service.Contacts.GetAddressBooks(Buffer(16).ToInt64))
         Assert.Equal(-2, m_Service.Contacts.SearchAsync("", "<Filter/>"))

@@ -9,7 +9,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E2_AccountsAreAddedLookedUpFilteredAndReplaced()
+    Public Sub AccountsAreAddedLookedUpFilteredAndReplaced()
         Dev()
         Dim oAll As New AccountManagement
         Assert.Equal(3, oAll.Count)
@@ -66,7 +66,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E3_LoadPicksTheDialDeviceReportsFailuresAndPrunesTheCache()
+    Public Sub LoadPicksTheDialDeviceReportsFailuresAndPrunesTheCache()
         ' A stored dial device wins when it is loaded; an unknown one falls back to the first
         ' telephony account.
         Dev.SetProperty("DialDeviceId", "PhoneB")
@@ -127,7 +127,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E4_AccountEventsAreRepostedInOrder()
+    Public Sub AccountEventsAreRepostedInOrder()
         Using oEvents As New Events
             Dim iPending As Integer = 0
             Dim oPending As IDevice.PendingEventEventHandler = Sub(r) iPending += 1
@@ -168,7 +168,7 @@ Public Class DeviceTests
     End Function
 
     <Fact>
-    Public Sub E6_ContactsAreSearchedSavedActedOnAndDeleted()
+    Public Sub ContactsAreSearchedSavedActedOnAndDeleted()
         Dev()
         Assert.True(WaitFor(Function() Dev.Search("Contact", New dbFilter("Who", "alice")).Success))
         ' The cached directory answers from the cache, the handsets from their own contacts.
@@ -218,7 +218,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E7_MessagesAreSentThreadedAndRead()
+    Public Sub MessagesAreSentThreadedAndRead()
         Dim rSend As dbResult = Dev.SendMessage(NumberB & ";" & NumberA, New dbPacket("Message", "Text=Lunch?"))
         Assert.True(rSend.Success, rSend.OuterXml)
         ' Both recipients share one thread; the result names the last account.
@@ -240,7 +240,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E8_AppointmentsAndTasksComeFromTheFirstAccountWithAny()
+    Public Sub AppointmentsAndTasksComeFromTheFirstAccountWithAny()
         Dev()
         Assert.Equal("Team meeting", Dev.GetAppointments(#12/1/2026#, #12/31/2026#, 10).FirstEntity.Value("Subject"))
         Assert.Equal("Call the caterers", Dev.GetTasks(#12/1/2026#, #12/31/2026#, 10).FirstEntity.Value("Subject"))
@@ -248,7 +248,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E9_MeetingsAreStartedJoinedAndStopped()
+    Public Sub MeetingsAreStartedJoinedAndStopped()
         Dim xEvents As New Concurrent.ConcurrentQueue(Of dbPacket)
         Dim oHandler As IDeviceMeeting.MeetingEventEventHandler = AddressOf xEvents.Enqueue
         AddHandler Dev.MeetingEvent, oHandler
@@ -274,10 +274,10 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub E10_PropertiesAndPictures()
+    Public Sub PropertiesAndPictures()
         Dim xConfig As dbPacket = Dev.GetProperty("Configuration")
-        Assert.Equal("devUC.Directory", xConfig.SubPacket(3).Value("ShortName"))
-        Assert.Equal("Account", xConfig.SubPacket(3).Name)
+        Assert.Equal("devUC.Directory", xConfig.SubPacket("!Directory").Value("ShortName"))
+        Assert.Equal("Account", xConfig.SubPacket("!Directory").Name)
         Dim xCapabilities As dbPacket = Dev.GetProperty("Capabilities")
         ' Yes from any account wins over the directory's No.
         Assert.Equal("Yes", xCapabilities.Value("MakeCall"))

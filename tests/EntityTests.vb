@@ -7,7 +7,7 @@ Public Class EntityTests
     End Function
 
     <Fact>
-    Public Sub E14_EntitiesFollowNotificationsAndEndTheirMonitor()
+    Public Sub EntitiesFollowNotificationsAndEndTheirMonitor()
         Dim oList As New Entities()
         Dim sLog As New List(Of String)
         AddHandler oList.Added, Sub(sId, oEntity) sLog.Add("Added " & sId)

@@ -13,7 +13,7 @@ Public Class PacketTests
     End Class
 
     <Fact>
-    Public Sub E18_PacketsHoldTypedValuesByPathAndConvert()
+    Public Sub PacketsHoldTypedValuesByPathAndConvert()
         Dim xContact As New dbPacket("Contact", "Name=Ann,Ids=1||2")
         Assert.Equal("1,2", xContact.Value("Ids"))
         xContact.Value("Age") = 42

@@ -8,7 +8,7 @@ Public Class PeerTests
     End Sub
 
     <Fact>
-    Public Sub E13_PeersFollowTheWatchedHandset()
+    Public Sub PeersFollowTheWatchedHandset()
         Dev()
         Dim sId As String = "PhoneA:" & NumberB
         Using oPeers As New Peers

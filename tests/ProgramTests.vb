@@ -10,7 +10,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub E1_ElviTorStartsAndServesDeviceSrvOverIpc()
+    Public Sub ElviTorStartsAndServesDeviceSrvOverIpc()
         Dim oProgram As Process = Process.Start(New ProcessStartInfo(Path.Combine(Path.GetDirectoryName(GetType(Device).Assembly.Location), "ElviTor.exe")) With {.UseShellExecute = False})
         Try
             Dim oSrv As DeviceSrv = Nothing
@@ -40,7 +40,7 @@ Public Class ProgramTests
             Assert.StartsWith("<Log>", oSrv.GetProperty("Log"))
             Assert.Equal(3, CType(oSrv.GetProperty("Configuration"), dbPacket).Count)
             ' No account grants the CRM or OPERATOR licence.
-            oSrv.SetEventId("ElviTor-E1")
+            oSrv.SetEventId("ElviTor-Start")
             Assert.Contains("<Event>ABORTED</Event>", oSrv.GetEvent())
         Finally
             oProgram.Kill()
@@ -62,7 +62,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub E11_ConfigureReturnsTheEditedXmlOrTheOldOne()
+    Public Sub ConfigureReturnsTheEditedXmlOrTheOldOne()
         Dim xConfig As New dbPacket("Configuration", "Caption=UC")
         WhenShown(Sub(frm)
                       Assert.Equal(xConfig.OuterXml, frm.Controls("sXML").Text)
@@ -88,22 +88,22 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub E12_DeviceSrvAnswersInXmlBehindTheLicence()
+    Public Sub DeviceSrvAnswersInXmlBehindTheLicence()
         Dev()
         Dim oSrv As New DeviceSrv
         Assert.True(oSrv.IsReady)
         Assert.Contains("SUCCESS", oSrv.Load())
-        oSrv.SetEventId("ElviTor-E12")
+        oSrv.SetEventId("ElviTor-Licence")
         Dim sEvent As String = oSrv.GetEvent()
         Assert.Contains("<Event>ABORTED</Event>", sEvent)
         Assert.Contains("CRM", sEvent)
         Assert.Null(oSrv.GetEvent())
         ' Another client's handle is its own: taking this client's last event leaves it set.
         Dim oOther As New DeviceSrv
-        oSrv.SetEventId("ElviTor-E12")
-        oOther.SetEventId("ElviTor-E12b")
+        oSrv.SetEventId("ElviTor-Licence")
+        oOther.SetEventId("ElviTor-Other")
         Assert.NotNull(oSrv.GetEvent())
-        Assert.True(Threading.EventWaitHandle.OpenExisting("ElviTor-E12b").WaitOne(0))
+        Assert.True(Threading.EventWaitHandle.OpenExisting("ElviTor-Other").WaitOne(0))
         Assert.NotNull(oOther.GetEvent())
         ' Without the licence no device event reaches the queue.
         oSrv.MakeCall(NumberB)

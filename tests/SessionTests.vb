@@ -57,7 +57,7 @@ Public Class SessionTests
     End Function
 
     <Fact>
-    Public Sub E15_PacketSessionConnectsFramesAndAnswers()
+    Public Sub PacketSessionConnectsFramesAndAnswers()
         Using oServer As New LoopbackServer, oClient As New Client(oServer.Port, , "r1")
             oServer.Accept()
             Assert.True(oClient.Hears("System CONNECTED"))
@@ -219,7 +219,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub E16_SynchronousWaitsGetTheirResultOrAreReleased()
+    Public Sub SynchronousWaitsGetTheirResultOrAreReleased()
         Dim oWait As New dbSynch With {.mrEvent = New ManualResetEvent(False)}
         AddSynch("$$connect", oWait)
         Using oServer As New LoopbackServer, oClient As New Client(oServer.Port, , "$$connect")

@@ -8,7 +8,7 @@ Public Class TranslationTests
     End Class
 
     <Fact>
-    Public Sub E17_TranslateFillsPartsInAndFallsBackToEnglish()
+    Public Sub TranslateFillsPartsInAndFallsBackToEnglish()
         ' With no dictionary the text passes through, its parameters filled in.
         Dim oPlain As New Translation(gAppDisplayName, "EnglishUK")
         Assert.False(oPlain.Ready)
