@@ -198,7 +198,7 @@ done:
                 Dim sActionPicture As String
                 sName = ""
                 sActionPicture = ""
-                With CType(Me.GetDevice(Packet.Value("AccountId")), Interfaces.IDevice)
+                With Me.GetDevice(Packet.Value("AccountId"))
                     Dim oConfig As dbPacket
                     oConfig = .GetProperty("Configuration")
                     If oConfig IsNot Nothing Then

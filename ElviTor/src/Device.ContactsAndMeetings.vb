@@ -24,12 +24,12 @@ Partial Public Class Device
         Dim sTel As String
 
         Dim sHostId As String
-        Dim xEmail As dbPacket
+        Dim xCallContact As dbPacket
         Dim xContact As dbPacket
         Dim xResult As dbResult
 
-        Dim xSocialIds As String
-        Dim x As dbPacket
+        Dim sSocialEmails As String
+        Dim xEntity As dbPacket
 
         Dim lCount As Integer
 
@@ -48,7 +48,7 @@ Partial Public Class Device
         sHostId = Mid(sContactId, InStr(sContactId, ":") + 1)
         sContactId = Left(sContactId, InStr(sContactId, ":") - 1)
         sTel = CType(CType(state, Object())(1), String)
-        xEmail = CType(CType(state, Object())(2), dbPacket)
+        xCallContact = CType(CType(state, Object())(2), dbPacket)
         '--
         xData.Value("Origin") = Left(sContactId, 6)
         xData.Value("Telephone") = sTel
@@ -56,11 +56,11 @@ Partial Public Class Device
         ' entities each account returns.
         xData.Value("MaxRows") = 10
         '--
-        xSocialIds = ""
+        sSocialEmails = ""
         xContact = Nothing
 
         '--
-        SyncLock mrSeachSync
+        SyncLock syncSearch
             '--
             lCount = 0
             '--
@@ -77,18 +77,18 @@ Partial Public Class Device
                     '--
                     bDone = True
                     '--
-                    If Len(xEmail.Value("ForeignId")) > 0 Then
+                    If Len(xCallContact.Value("ForeignId")) > 0 Then
                         '--
                         xResult = New dbResult("SUCCESS")
                         xContact = New dbPacket
                         '--
-                        xContact.Value("Name") = xEmail.Value("Name")
-                        xContact.Value("DisplayName") = xEmail.Value("DisplayName", xEmail.Value("Name"))
-                        xContact.Value("Id") = xEmail.Value("ForeignId")
+                        xContact.Value("Name") = xCallContact.Value("Name")
+                        xContact.Value("DisplayName") = xCallContact.Value("DisplayName", xCallContact.Value("Name"))
+                        xContact.Value("Id") = xCallContact.Value("ForeignId")
                         xContact.Value("ShowText") = "Show contact"
-                        xContact.Value("Email") = xEmail.Value("Email")
-                        xContact.Value("Web") = xEmail.Value("Web")
-                        xContact.Value("Count") = xEmail.Value("Count", 1)
+                        xContact.Value("Email") = xCallContact.Value("Email")
+                        xContact.Value("Web") = xCallContact.Value("Web")
+                        xContact.Value("Count") = xCallContact.Value("Count", 1)
                         xResult = New dbResult("SUCCESS")
                         '--
                     Else
@@ -118,13 +118,13 @@ Partial Public Class Device
                     '--
                 Else
                     '--
-                    xData.Value("CountryCallingCode") = xEmail.Value("Location\Country\Code")
-                    xData.Value("CountryCode") = xEmail.Value("Location\Country\CountryCode")
-                    xData.Value("LanguageCode") = xEmail.Value("Location\Country\LanguageCode")
-                    xData.Value("InternationalAccess") = xEmail.Value("Location\Country\InternationalAccess")
-                    xData.Value("StdAccess") = xEmail.Value("Location\Country\StdAccess")
-                    xData.Value("Latitude") = xEmail.Value("Location\Area\Latitude")
-                    xData.Value("Longitude") = xEmail.Value("Location\Area\Longitude")
+                    xData.Value("CountryCallingCode") = xCallContact.Value("Location\Country\Code")
+                    xData.Value("CountryCode") = xCallContact.Value("Location\Country\CountryCode")
+                    xData.Value("LanguageCode") = xCallContact.Value("Location\Country\LanguageCode")
+                    xData.Value("InternationalAccess") = xCallContact.Value("Location\Country\InternationalAccess")
+                    xData.Value("StdAccess") = xCallContact.Value("Location\Country\StdAccess")
+                    xData.Value("Latitude") = xCallContact.Value("Location\Area\Latitude")
+                    xData.Value("Longitude") = xCallContact.Value("Location\Area\Longitude")
                     '--
                     If IsTrue(xDevice.GetProperty("Cached")) Then
                         ' Accounts flagged as Cached are searched through SearchCache under their
@@ -148,14 +148,14 @@ Partial Public Class Device
                     '--
                     If xContact.Value("Count", 1) > 1 Then
                         '--
-                        For Each x In xResult.Entities
+                        For Each xEntity In xResult.Entities
                             '--
-                            If UCase(x.Value("Company")) <> UCase(xContact.Value("Company")) Then
-                                xContact.Value("Company") = xContact.Value("Company") & " / " & x.Value("Company")
+                            If UCase(xEntity.Value("Company")) <> UCase(xContact.Value("Company")) Then
+                                xContact.Value("Company") = xContact.Value("Company") & " / " & xEntity.Value("Company")
                                 xContact.Value("Name") = ""
                                 Exit For
-                            ElseIf UCase(x.Value("Name")) <> UCase(xContact.Value("Name")) Then
-                                xContact.Value("Name") = xContact.Value("Name") & " / " & x.Value("Name")
+                            ElseIf UCase(xEntity.Value("Name")) <> UCase(xContact.Value("Name")) Then
+                                xContact.Value("Name") = xContact.Value("Name") & " / " & xEntity.Value("Name")
                                 Exit For
                             End If
                             '--
@@ -181,7 +181,7 @@ Partial Public Class Device
                         ' Each matched email is added with a trailing comma, for example
                         ' "a@x,b@y,". The empty last item is skipped after the split, and a
                         ' repeated address is not removed, so it is looked up twice.
-                        xSocialIds = xSocialIds & xContact.Value("Email") & ","
+                        sSocialEmails = sSocialEmails & xContact.Value("Email") & ","
                     End If
                     '--
                     xContact.Value("Icon") = "\Accounts\" & xDevice.Id & "\" & xContact.Value("Icon", "Icon16")
@@ -278,7 +278,7 @@ Partial Public Class Device
                         '--
                     End If
                     '--
-                    If xEmail.Value("Tel", "#") = sTel Then
+                    If xCallContact.Value("Tel", "#") = sTel Then
                         PostContactEvent(xDevice.Id, sHostId, sTel, sContactId, xContact)
                     End If
                     '--
@@ -287,7 +287,7 @@ Partial Public Class Device
             Next
 
             '--
-            For Each sEmailAddress As String In xSocialIds.Split(",")
+            For Each sEmailAddress As String In sSocialEmails.Split(",")
                 '--
                 If Len(sEmailAddress) <> 0 Then
                     '--
@@ -532,8 +532,8 @@ ErrorHandler:
                     Return New dbResult("FAILURE", "MISSINGPARAMETER")
                 End If
                 '--
-                Dim _xConnection As Connection = GetConnection(sContactId)
-                xDevice = GetDevice(_xConnection)
+                Dim oConnection As Connection = GetConnection(sContactId)
+                xDevice = GetDevice(oConnection)
                 '--
                 If xDevice Is Nothing Then
                     Return New dbResult("FAILURE", "NOTAVAILABLE")

@@ -9,7 +9,7 @@ Partial Public Class Device
 
     Private Sub PostConnectionEvent(ByVal HostId As String, ByVal sState As String, Optional ByVal Vars As dbPacket = Nothing)
         Dim i As Integer
-        Dim NewPerson1 As Boolean, NewPerson2 As Boolean
+        Dim NewCaller As Boolean, NewCalled As Boolean
         Dim PreviousHostId As String
         Dim sNumber As String
         On Error GoTo PostConnectionEventError
@@ -25,8 +25,8 @@ Partial Public Class Device
             ' REFRESH takes its real state from the packet and forces a contact lookup for both
             ' parties.
             sState = Vars.Value("State")
-            NewPerson1 = True
-            NewPerson2 = True
+            NewCaller = True
+            NewCalled = True
         ElseIf sState = "UPDATE" Then
             Vars.Value("Event") = "CONNECTIONUPDATE"
         ElseIf Left(sState, 1) = "_" Then
@@ -122,9 +122,9 @@ SetState:
                             Case "CI", "CU"
                                 ' For CI and CU contacts a lookup runs only when m_MinSearchLen is
                                 ' below 6.
-                                NewPerson1 = m_MinSearchLen < 6
+                                NewCaller = m_MinSearchLen < 6
                             Case Else
-                                NewPerson1 = True
+                                NewCaller = True
                         End Select
                     End If
                 End If
@@ -137,9 +137,9 @@ SetState:
                         Connections(i)("Call", False).Remove("CalledContact")
                         Select Case Vars.Value("Call\CalledContact\ClassType").ToString
                             Case "CI", "CU"
-                                NewPerson2 = m_MinSearchLen < 6
+                                NewCalled = m_MinSearchLen < 6
                             Case Else
-                                NewPerson2 = True
+                                NewCalled = True
                         End Select
                     End If
                 End If
@@ -174,8 +174,8 @@ SetState:
             ' lookups work on that copy.
             Connections(i).Merge(Vars, False)
             Vars = Connections(i).Clone("")
-            If NewPerson1 Then FindContactTel("CallerContact:" & HostId, Vars.Value("Call\CallerContact\Tel"), Vars("Call\CallerContact", False))
-            If NewPerson2 Then FindContactTel("CalledContact:" & HostId, Vars.Value("Call\CalledContact\Tel"), Vars("Call\CalledContact", False))
+            If NewCaller Then FindContactTel("CallerContact:" & HostId, Vars.Value("Call\CallerContact\Tel"), Vars("Call\CallerContact", False))
+            If NewCalled Then FindContactTel("CalledContact:" & HostId, Vars.Value("Call\CalledContact\Tel"), Vars("Call\CalledContact", False))
             If Len(sState) Then
                 Connections(i).Value("State") = sState
                 If sState = "CONNECTED" Then
@@ -272,9 +272,9 @@ RaiseDeviceEventError:
         ' Packets with a known Command are run and never raised. Only the rest reach DeviceEvent.
         Select Case UCase(pEvent.Value("Command"))
             Case "MONITORPEER"
-                MonitorPeer2(pEvent.Value("Id"))
+                DoMonitorPeer(pEvent.Value("Id"))
             Case "UNMONITORPEER"
-                UnmonitorPeer2(pEvent.Value("Id"))
+                DoUnmonitorPeer(pEvent.Value("Id"))
             Case "BLOCK"
                 ' Delay is in milliseconds. A missing Delay sleeps 0.
                 Threading.Thread.Sleep(pEvent.Value("Delay", 0))

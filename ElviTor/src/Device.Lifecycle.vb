@@ -25,14 +25,13 @@ Partial Public Class Device
     Implements IDeviceVideo
 
     Public Function Initialize(ByVal Config As dbPacket) As dbResult Implements IDevice.Initialize
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         Dim Col As New AccountManagement
         Dim vAccountNames As String
         Dim cur As dbPacket
         Dim tmp As dbPacket
         Dim vValue As String
-        Dim i As Integer
 
         vAccountNames = ""
 
@@ -109,6 +108,7 @@ Partial Public Class Device
             v.SetProperty("devCommon", Me)
         Next v
 
+        ' Replace leaves Nothing once it has struck the last id; this makes the list text again.
         vAccountNames = vAccountNames & ""
         For Each vValue In vAccountNames.Split(",")
             If Len(vValue) > 0 Then
@@ -126,12 +126,12 @@ Partial Public Class Device
             End If
         Next
         Return New dbResult("SUCCESS")
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.Initialize")
         Resume Next
     End Function
     Private Sub RecalcState()
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         Dim i As Integer
         Dim l As Integer
@@ -166,22 +166,22 @@ Err_Renamed:
 
         PostStateEvent(vState, "")
         Exit Sub
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Device.RecalcState")
         Resume Next
     End Sub
     Public Function MonitorPeer(ByVal sId As String) As dbResult Implements IDevicePeers.MonitorPeer
-        On Error GoTo Err_Renamed
-        ' The work is queued and runs later in MonitorPeer2, so the caller gets PENDING rather
+        On Error GoTo ErrorHandler
+        ' The work is queued and runs later in DoMonitorPeer, so the caller gets PENDING rather
         ' than a result.
         fifoQueue.EnqueueCommand("MonitorPeer", "<Id>" & sId & "</Id>")
         Return New dbResult("PENDING")
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.MonitorPeer")
         Resume Next
     End Function
-    Private Sub MonitorPeer2(ByVal sId As String)
-        On Error GoTo Err_Renamed
+    Private Sub DoMonitorPeer(ByVal sId As String)
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         Dim xPacket As dbPacket
 
@@ -197,33 +197,33 @@ Err_Renamed:
         xPacket = GetPeer(sId)
         PostPeerEvent(sId, xPacket.Value("ShortName"), xPacket.Value("Name"), "", xPacket)
         Exit Sub
-Err_Renamed:
-        DealError(Err.Description & "  @  Accounts.MonitorPeer2")
+ErrorHandler:
+        DealError(Err.Description & "  @  Accounts.DoMonitorPeer")
         Resume Next
     End Sub
     Public Function UnmonitorPeer(ByVal sId As String) As dbResult Implements IDevicePeers.UnmonitorPeer
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         fifoQueue.EnqueueCommand("UnmonitorPeer", "<Id>" & sId & "</Id>")
         Return New dbResult("PENDING")
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.UnmonitorPeer")
         Resume Next
     End Function
-    Sub UnmonitorPeer2(ByVal sId As String)
-        On Error GoTo Err_Renamed
+    Sub DoUnmonitorPeer(ByVal sId As String)
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         v = GetDevice(sId)
         If TypeOf v Is IDevicePeers Then
             DirectCast(v, IDevicePeers).UnmonitorPeer(Mid(sId, InStr(sId & ":", ":") + 1))
         End If
         Exit Sub
-Err_Renamed:
-        DealError(Err.Description & "  @  Accounts.UnmonitorPeer2")
+ErrorHandler:
+        DealError(Err.Description & "  @  Accounts.DoUnmonitorPeer")
         Resume Next
     End Sub
 
     Public Function Configure(ByVal Config As dbPacket) As dbResult Implements IDevice.Configure
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim frm As frmConfig
 
         frm = New frmConfig
@@ -241,13 +241,13 @@ Err_Renamed:
         frm.Dispose()
 
         Return New dbResult("SUCCESS", devCommon.ConfigTemp)
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.Configure")
         Resume Next
     End Function
 
     Public Function Load() As dbResult Implements IDevice.Load
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim rResult As dbResult
         Dim v As Interfaces.IDevice
         Dim lResult As New dbResult("SUCCESS")
@@ -261,7 +261,7 @@ Err_Renamed:
         Dim vBytes As Byte()
         Dim vBytesDone As Integer
         Dim sXml As StringBuilder
-        Dim Child As Global.ElviTor.dbPacket
+        Dim Child As dbPacket
         Dim i As Integer
         Dim cFreq As Integer
 
@@ -278,7 +278,6 @@ Err_Renamed:
         If Not Exist(vCacheFile) Then vCacheFile = ""
         If Len(vCacheFile) > 0 Then
             vBytes = New Byte(0) {}
-            Dim xCacheX As New Global.System.Xml.XmlDocument
 
             ' The cache thread writes this file under the same lock, so the two never meet on it.
             SyncLock syncCache
@@ -402,29 +401,29 @@ Err_Renamed:
         Return lResult
 ' Errors are logged and execution resumes at the next statement, so one failing step does not stop
 ' the rest of Load.
-Err_Renamed:
+ErrorHandler:
         m_Error = Err.Description
         AppendLog("Error: " & m_Error, "")
         Resume Next
     End Function
     <Obsolete()> Public Function LoadRemote() As String Implements IDevice.LoadRemote
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Initialize(New dbPacket)
-        Return New dbResult("SUCCESS").Packet.OuterXml.ToString
-Err_Renamed:
+        Return New dbResult("SUCCESS").Packet.OuterXml
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.LoadRemote")
         Resume Next
     End Function
 
     Public Function Unload() As dbResult Implements IDevice.Unload
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         Dim vKey As String
         Dim vKeys As String
         Dim vValue As String
 
         ' Only slot 0 is left, and it is never used by the refresh loop in Load.
-        Connections = New Global.ElviTor.Connection(0) {}
+        Connections = New Connection(0) {}
 
         For Each v In Accounts("IDevice")
             If v IsNot Nothing Then
@@ -454,13 +453,13 @@ Err_Renamed:
         m_RingingConnectionId = ""
 
         Return New dbResult("SUCCESS")
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.Unload")
         Resume Next
     End Function
 
     Public Function GetPicture(ByVal sPicture As String, ByVal sRef As String) As Image Implements IDevice.GetPicture
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim v As Interfaces.IDevice
         ' Only the part before the first dot picks the case, so "Photo.48" is handled as PHOTO.
         Select Case UCase(Left(sPicture, InStr(sPicture & ".", ".") - 1))
@@ -528,7 +527,7 @@ Err_Renamed:
 
         End Select
         Exit Function
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  Accounts.GetPicture")
         Resume Next
     End Function

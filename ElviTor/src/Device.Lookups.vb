@@ -4,7 +4,7 @@ Partial Public Class Device
 
 #Region "Contacts"
     Public Function SearchCache(sAccountId As String, sType As String, xFilter As dbPacket) As dbResult Implements Interfaces.IDeviceContacts.SearchCache
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oResult As New dbPacket("Packet")
         Dim xMatches As dbPacket = oResult("Entities", True)
@@ -96,7 +96,7 @@ L_next:
         If xMatches.Count = 0 Then Return New dbResult("FAILURE", "NOROWS")
         Return New dbResult("SUCCESS", oResult)
 
-Err_Renamed:
+ErrorHandler:
         ' Resume Next continues after the failing statement, so a partial result may still be
         ' returned.
         DealError(Err.Description & "  @  CommonDevice.SearchCache")
@@ -108,12 +108,10 @@ Err_Renamed:
 
 #Region "Actions"
     Public Function GetActions(oEntity As dbPacket, sEntityType As String) As dbPacket Implements Interfaces.IDevice.GetActions
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oActions As dbPacket = New dbPacket("Actions")
-        Dim oAction As dbPacket
         Dim oConn As Connection
-        Dim sState As String
 
         Select Case UCase(sEntityType)
 
@@ -166,13 +164,13 @@ Err_Renamed:
 
         Return oActions
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetActions")
         Resume Next
     End Function
 
     Private Function GetAction(ByVal sCommand As String, ByVal sShortName As String, Optional ByVal sConnId As String = "") As dbPacket
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oAction As New dbPacket("Action")
         oAction.Value("Text") = sCommand
@@ -182,7 +180,7 @@ Err_Renamed:
         oAction.Value("Picture") = Replace(sCommand, " ", "") & "16"
         Return oAction
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetAction")
         Resume Next
     End Function
@@ -191,23 +189,23 @@ Err_Renamed:
 
 #Region "ValidateDestination"
     Public Function ValidateDestination(sDestination As String, bStyleOnly As Boolean) As Interfaces.ValidationResult Implements Interfaces.IDevice.ValidateDestination
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim iResult As Interfaces.ValidationResult
-        Dim iResult2 As Interfaces.ValidationResult
+        Dim iAccountResult As Interfaces.ValidationResult
         Dim oDevice As Interfaces.IDevice
 
         For Each oDevice In Accounts("IDevice")
-            iResult2 = oDevice.ValidateDestination(sDestination, bStyleOnly)
+            iAccountResult = oDevice.ValidateDestination(sDestination, bStyleOnly)
             ' Keeps the largest value any account returns. With no accounts the result is the
             ' enum's zero value.
-            iResult = Math.Max(iResult2, iResult)
+            iResult = Math.Max(iAccountResult, iResult)
         Next
 
         Return iResult
 
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.ValidateDestination")
         Resume Next
     End Function
@@ -218,31 +216,31 @@ Err_Renamed:
 #Region "Appearance"
 
     Public Function CacheStart(sType As String) As dbResult Implements Interfaces.IDeviceContacts.CacheStart
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.CacheStart")
         Resume Next
     End Function
 
     Public Function CacheRecord() As dbResult Implements Interfaces.IDeviceContacts.CacheRecord
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.CacheRecord")
         Resume Next
     End Function
 
     Public Function CacheStop() As dbResult Implements Interfaces.IDeviceContacts.CacheStop
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.CacheStop")
         Resume Next
     End Function
@@ -251,13 +249,10 @@ Err_Renamed:
 
 #Region "Calendar"
     Public Function GetAppointments(dFrom As Date, dTo As Date, iMaxRows As Integer) As dbResult Implements Interfaces.IDeviceCalendar.GetAppointments
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
-        Dim oAppointment As dbPacket
-        Dim oAppointments As dbPacket
         Dim oResult As dbResult = New dbResult("FAILURE")
         Dim oDevice As Interfaces.IDeviceCalendar
-        Dim oNewAppointments As dbPacket
 
         'check for appointments on the calendar accounts
         For Each oDevice In Accounts("IDeviceCalendar")
@@ -269,7 +264,7 @@ Err_Renamed:
 
         Return oResult
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetAppointments")
         Resume Next
     End Function
@@ -278,7 +273,7 @@ Err_Renamed:
 
 #Region "Messaging"
     Public Function GetMessages(Filter As dbPacket, iMaxRows As Integer, iPageNo As Integer) As dbResult Implements Interfaces.IDeviceMessaging.GetMessages
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oResult As dbResult = New dbResult("FAILURE")
         Dim sThreadMessageId As String = Filter.Value("ThreadMessageId")
@@ -302,7 +297,7 @@ Err_Renamed:
         Else
             'no account specified
             'search messages on all uc device accounts (UCDevice, SipDevice, RestDevice, ...)
-            Dim oDevice2 As dbResult
+            Dim oAccountResult As dbResult
             For Each oDevice In Accounts("IDeviceMessaging")
 
                 'look for messages on internal device - once
@@ -311,11 +306,11 @@ Err_Renamed:
                     bPrimaryOnly = True
                 End If
 
-                oDevice2 = oDevice.GetMessages(Filter, iMaxRows, iPageNo)
-                If oDevice2.Success Then
-                    oResult = oDevice2
+                oAccountResult = oDevice.GetMessages(Filter, iMaxRows, iPageNo)
+                If oAccountResult.Success Then
+                    oResult = oAccountResult
 
-                    For Each oEntity As dbPacket In oDevice2.Entities
+                    For Each oEntity As dbPacket In oAccountResult.Entities
                         ' Ids are prefixed with the account id and a colon, e.g. "a1" and "77"
                         ' give "a1:77". A later call with that ThreadMessageId takes the colon
                         ' branch above and is routed back to the same account.
@@ -325,7 +320,7 @@ Err_Renamed:
                     Next oEntity
 
                 ElseIf (oResult.Success = False) Then
-                    oResult = oDevice2
+                    oResult = oAccountResult
                 End If
             Next
             If oResult.Success = False Then Return oResult
@@ -340,17 +335,17 @@ Err_Renamed:
             Return oResult
         End If
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetMessages")
         Resume Next
     End Function
 
     Public Function GetThreads(Filter As dbPacket, iMaxRows As Integer, iPageNo As Integer) As dbResult Implements Interfaces.IDeviceMessaging.GetThreads
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oResult As dbResult = New dbResult("FAILURE")
         Dim oDevice As Interfaces.IDeviceMessaging
-        Dim oDevice2 As dbResult
+        Dim oAccountResult As dbResult
         Dim oThreads As New dbPacket
         Dim oEntities As dbPacket = oThreads("Entities", True)
         Dim bPrimaryOnly As Boolean = False
@@ -362,18 +357,18 @@ Err_Renamed:
                 bPrimaryOnly = True
             End If
 
-            oDevice2 = oDevice.GetThreads(Filter, iMaxRows, iPageNo)
-            If oDevice2.Success Then
-                oResult = oDevice2
+            oAccountResult = oDevice.GetThreads(Filter, iMaxRows, iPageNo)
+            If oAccountResult.Success Then
+                oResult = oAccountResult
 
-                For Each oEntity As dbPacket In oDevice2.Entities
+                For Each oEntity As dbPacket In oAccountResult.Entities
                     oEntity.Value("Id") = oDevice.Id & ":" & oEntity.Id
                     oEntity.Value("ThreadMessageId") = oDevice.Id & ":" & oEntity.Value("ThreadMessageId")
                     oEntities.Append(oEntity)
                 Next oEntity
 
             ElseIf (oResult.Success = False) Then
-                oResult = oDevice2
+                oResult = oAccountResult
             End If
         Next
 
@@ -386,7 +381,7 @@ Err_Renamed:
             Return oResult
         End If
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetThreads")
         Resume Next
     End Function
@@ -395,7 +390,7 @@ Err_Renamed:
 
 #Region "Tasks"
     Public Function GetTasks(dFrom As Date, dTo As Date, iMaxRows As Integer) As dbResult Implements Interfaces.IDeviceTasks.GetTasks
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         Dim oResult As dbResult = New dbResult("FAILURE")
         Dim oDevice As Interfaces.IDeviceTasks
@@ -408,7 +403,7 @@ Err_Renamed:
         Next
         Return oResult
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.GetTasks")
         Resume Next
     End Function
@@ -417,7 +412,7 @@ Err_Renamed:
 #Region "Device Members"
 
     Private Sub FindContactTel(sTag As String, sTel As String, xContact As dbPacket)
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         ' Numbers shorter than m_MinSearchLen are ignored.
         If Len(sTel) < m_MinSearchLen Then Return
@@ -426,7 +421,7 @@ Err_Renamed:
         System.Threading.ThreadPool.QueueUserWorkItem(AddressOf FindContactTel_Async, New Object() {sTag, sTel, xContact.Clone("")})
         Exit Sub
 
-Err_Renamed:
+ErrorHandler:
         DealError(Err.Description & "  @  CommonDevice.FindContactTel")
         Resume Next
     End Sub

@@ -22,14 +22,14 @@ L1:
         Select Case UCase(Left(sProperty, InStr(sProperty & ":", ":") - 1))
             Case "CONFIGURATION"
                 Dim oConfig As New dbPacket("Configuration")
-                For Each o As IDevice In Accounts("IDevice")
-                    Dim oDevice As dbPacket = o.GetProperty("Configuration")
+                For Each oAccount As IDevice In Accounts("IDevice")
+                    Dim xAccount As dbPacket = oAccount.GetProperty("Configuration")
                     ' Each configuration is renamed "Account" and given the account's ShortName
                     ' and Name, so the merged entries can be told apart.
-                    oDevice.Rename("Account")
-                    oDevice.Value("ShortName", Nothing) = o.GetProperty("ShortName")
-                    oDevice.Value("Name", Nothing) = o.GetProperty("Name")
-                    oConfig.Append(oDevice)
+                    xAccount.Rename("Account")
+                    xAccount.Value("ShortName", Nothing) = oAccount.GetProperty("ShortName")
+                    xAccount.Value("Name", Nothing) = oAccount.GetProperty("Name")
+                    oConfig.Append(xAccount)
                 Next
                 Return oConfig
             Case "CONNECTIONS"
@@ -51,16 +51,16 @@ L1:
                 Return New dbPacket("Features")
             Case "LOCATION"
                 m_Location = New dbPacket("Location")
-                For Each o As IDevice In Accounts("IDevice")
-                    Dim oProp As dbPacket = o.GetProperty("Location")
+                For Each oAccount As IDevice In Accounts("IDevice")
+                    Dim oProp As dbPacket = oAccount.GetProperty("Location")
                     If Not oProp Is Nothing Then m_Location = oProp : Return oProp
                 Next
                 Return New dbPacket("Location")
             Case "AREA"
-                For Each o As IDevice In Accounts("IDevice")
+                For Each oAccount As IDevice In Accounts("IDevice")
                     ' The full property string, including any suffix after the colon, is passed
                     ' on. The first non-Nothing answer wins.
-                    Dim oProp As dbPacket = o.GetProperty(sProperty)
+                    Dim oProp As dbPacket = oAccount.GetProperty(sProperty)
                     If Not oProp Is Nothing Then Return oProp
                 Next
                 Return Nothing
@@ -110,8 +110,8 @@ L1:
                 ' The account list stays locked while each account is queried, and the first
                 ' control returned wins.
                 SyncLock Accounts(Nothing).SyncRoot
-                    For Each oPeer As IDevice In Accounts(Nothing)
-                        Dim oControl As Control = oPeer.GetProperty(sProperty)
+                    For Each oAccount As IDevice In Accounts(Nothing)
+                        Dim oControl As Control = oAccount.GetProperty(sProperty)
                         If Not oControl Is Nothing Then Return oControl
                     Next
                 End SyncLock
@@ -131,8 +131,8 @@ L1:
                 Return "OFF"
             Case "USERSTATE", "AVAILABILITY", "LICENSE", "DIRECTIONSTATE", "LOCKEDSTATES", "AVAILABILITYTEXT", "AGENTSTATETEXT", "ABSENCETEXT", "SIPLOG"
                 SyncLock Accounts(Nothing).SyncRoot
-                    For Each oPeer As IDevice In Accounts(Nothing)
-                        Dim sState As String = oPeer.GetProperty(sProperty)
+                    For Each oAccount As IDevice In Accounts(Nothing)
+                        Dim sState As String = oAccount.GetProperty(sProperty)
                         If Len(sState) > 0 Then Return sState
                     Next
                 End SyncLock
@@ -153,8 +153,8 @@ L1:
             Case "DATA"
                 Dim oData As New dbPacket("Data")
                 SyncLock Accounts(Nothing).SyncRoot
-                    For Each oPeer As IDevice In Accounts(Nothing)
-                        oData.Merge(oPeer.GetProperty("Data"), False)
+                    For Each oAccount As IDevice In Accounts(Nothing)
+                        oData.Merge(oAccount.GetProperty("Data"), False)
                     Next
                 End SyncLock
                 ' Values written after the merge replace any that the accounts supplied for these
@@ -170,16 +170,16 @@ L1:
                 Dim oPhone As IDeviceTelephony = GetDevice(m_DialDeviceId)
                 If oPhone Is Nothing Then oPhone = GetDevice("MakeCall", "0")
                 If Not oPhone Is Nothing Then
-                    Dim sName As String = oPhone.GetProperty("DndState")
-                    If Len(sName) > 0 Then oData.Value("DndState", Nothing) = sName
-                    sName = oPhone.GetProperty("ForwardState")
-                    If Len(sName) > 0 Then oData.Value("ForwardState", Nothing) = sName
-                    sName = oPhone.GetProperty("AgentState")
-                    If Len(sName) > 0 Then oData.Value("AgentState", Nothing) = sName
-                    sName = oPhone.GetProperty("DirectionState")
-                    If Len(sName) > 0 Then oData.Value("DirectionState", Nothing) = sName
-                    sName = oPhone.GetProperty("AbsenceText")
-                    If Len(sName) > 0 Then oData.Value("AbsenceText", Nothing) = sName
+                    Dim sState As String = oPhone.GetProperty("DndState")
+                    If Len(sState) > 0 Then oData.Value("DndState", Nothing) = sState
+                    sState = oPhone.GetProperty("ForwardState")
+                    If Len(sState) > 0 Then oData.Value("ForwardState", Nothing) = sState
+                    sState = oPhone.GetProperty("AgentState")
+                    If Len(sState) > 0 Then oData.Value("AgentState", Nothing) = sState
+                    sState = oPhone.GetProperty("DirectionState")
+                    If Len(sState) > 0 Then oData.Value("DirectionState", Nothing) = sState
+                    sState = oPhone.GetProperty("AbsenceText")
+                    If Len(sState) > 0 Then oData.Value("AbsenceText", Nothing) = sState
                 End If
                 Return oData
             Case "ACTIVECONNECTIONID" : Return m_ActiveConnectionId
@@ -187,9 +187,9 @@ L1:
             Case "SESSION"
                 Return m_Session
             Case "USER"
-                For Each oPeer As IDevice In Accounts(Nothing)
-                    Dim oChat As dbPacket = oPeer.GetProperty("User")
-                    If Not oChat Is Nothing Then Return oChat
+                For Each oAccount As IDevice In Accounts(Nothing)
+                    Dim oUser As dbPacket = oAccount.GetProperty("User")
+                    If Not oUser Is Nothing Then Return oUser
                 Next
                 Return Nothing
             Case "LICENSED"
@@ -203,10 +203,10 @@ L1:
                 Return False
             Case "LOG"
                 Dim oLog As dbPacket = m_Log.Clone("")
-                For Each oPeer As IDevice In Accounts(Nothing)
-                    Dim sName As String = oPeer.GetProperty("Name")
+                For Each oAccount As IDevice In Accounts(Nothing)
+                    Dim sName As String = oAccount.GetProperty("Name")
                     Dim oData As dbPacket = Nothing
-                    oData = oPeer.GetProperty("Log")
+                    oData = oAccount.GetProperty("Log")
                     If oData Is Nothing Then Continue For
                     For Each oEvent As dbPacket In oData.SubPackets
                         ' Events without a Device are tagged with the name of the account that
@@ -222,10 +222,10 @@ L1:
             Case "CALLCENTERS", "OUTGOINGAS", "OUTGOINGS", "OUTGOINGSCONFIGURATION", "DISPOSITIONS", "REASONS", "SERVICES"
                 Dim oReturn As dbPacket = Nothing
                 SyncLock Accounts(Nothing).SyncRoot
-                    For Each oPeer As IDevice In Accounts(Nothing)
+                    For Each oAccount As IDevice In Accounts(Nothing)
                         ' The first non-Nothing list from any account is returned, and the full
                         ' property string is passed on.
-                        oReturn = oPeer.GetProperty(sProperty)
+                        oReturn = oAccount.GetProperty(sProperty)
                         If Not oReturn Is Nothing Then Return oReturn
                     Next
                 End SyncLock

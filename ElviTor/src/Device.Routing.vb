@@ -183,14 +183,14 @@ L1:
         Dim Arr() As String = Destination.Split(";")
         Dim Entry As String
         Dim Device As IDeviceMessaging
-        Dim Result1 As New dbResult("SUCCESS")
-        Dim Result2 As dbResult
+        Dim Result As New dbResult("SUCCESS")
+        Dim EntryResult As dbResult
         Dim ThreadId As String
 
         If Len(Destination) = 0 Then Return New dbResult("FAILURE", "NODESTINATION")
         If Packet Is Nothing OrElse Not Packet.Valid Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
 
-        Result2 = New dbResult("FAILURE", "NOTAVAILABLE")
+        EntryResult = New dbResult("FAILURE", "NOTAVAILABLE")
         ThreadId = Packet("ThreadMessageId")
         ' A thread id returned earlier carries a "DeviceId:" prefix. It is stripped so the device
         ' sees its own id.
@@ -205,26 +205,26 @@ L1:
                     ' share one thread.
                     If Len(ThreadId) = 0 Then ThreadId = GetGuid(False)
                     Packet("ThreadMessageId") = ThreadId
-                    Result2 = Device.SendMessage(Entry, Packet)
+                    EntryResult = Device.SendMessage(Entry, Packet)
                     ' The prefix lets a later reply be routed back to this account. With several
-                    ' recipients, Result1 keeps the last device's prefix.
-                    Result1.Packet("ThreadMessageId") = Device.Id & ":" & ThreadId
-                    Result2.Packet("ThreadMessageId") = Device.Id & ":" & ThreadId
+                    ' recipients, Result keeps the last device's prefix.
+                    Result.Packet("ThreadMessageId") = Device.Id & ":" & ThreadId
+                    EntryResult.Packet("ThreadMessageId") = Device.Id & ":" & ThreadId
                 Else
-                    Result2 = New dbResult("FAILURE", "NODESTINATION")
+                    EntryResult = New dbResult("FAILURE", "NODESTINATION")
                 End If
                 ' A hard failure always replaces the overall result. A pending result does not
                 ' override a success. Once the result is a failure, any later failure replaces it.
                 ' If every entry is blank, SUCCESS is returned without sending.
-                If Not Result2.Success Then
-                    If Not Result2.Pending Or Not Result1.Success Then
-                        Result1 = Result2
+                If Not EntryResult.Success Then
+                    If Not EntryResult.Pending Or Not Result.Success Then
+                        Result = EntryResult
                     End If
                 End If
             End If
         Next
 
-        Return Result1
+        Return Result
     End Function
 
     Public Function SendDTMF(ConnectionId As String, DTMF As String) As dbResult Implements IDeviceTelephony.SendDTMF
@@ -442,7 +442,7 @@ L0:
         Resume Next
 L1:
         Dim Result As New dbResult
-        Dim PacketClone As dbPacket
+        Dim CallPacket As dbPacket
         Dim ResultPacket As New dbPacket
         Dim ResultCalls As dbPacket = ResultPacket("Entities", True)
         Dim bContinue As Boolean = True
@@ -451,12 +451,12 @@ L1:
         For Each Device As IDeviceTelephony In Accounts("IDeviceTelephony")
             Result = Device.GetCalls(Filter, iMaxRows, iPageNo)
             If Result.Success Then
-                For Each PacketClone In Result.Entities
+                For Each CallPacket In Result.Entities
                     ' Ids become "DeviceId:localId" and AccountId is set, so later calls route
                     ' back to the owning account.
-                    PacketClone("Id") = Device.Id & ":" & PacketClone.Id
-                    PacketClone("AccountId") = Device.Id
-                    ResultCalls.Append(PacketClone.Clone(""))
+                    CallPacket("Id") = Device.Id & ":" & CallPacket.Id
+                    CallPacket("AccountId") = Device.Id
+                    ResultCalls.Append(CallPacket.Clone(""))
                 Next
                 ' When several accounts succeed, HideDuration comes from the last one.
                 ResultPacket.Value("HideDuration") = Result("HideDuration")
@@ -483,54 +483,54 @@ L1:
         Dim Result As dbResult
 
         Dim DeviceName As String = ""
-        Dim bDisplayName As Boolean = False
+        Dim bFound As Boolean = False
 
         ' Search cache
         For Each Device As IDeviceContacts In Accounts("IDeviceContacts")
             ' An account whose search fails keeps no earlier account's result.
             Result = New dbResult
-            Dim FilterClone As dbPacket = Filter
+            Dim AccountFilter As dbPacket = Filter
             ' Contains email in What property, where the cache also keeps the e-mail words
             If Filter.HasValue("Email") AndAlso UCase(Device.GetType.Name) <> "DEVICE" Then
-                FilterClone = New dbFilter(Filter.Clone(""))
-                FilterClone("What") = FilterClone("Email")
-                FilterClone.Remove("Email")
+                AccountFilter = New dbFilter(Filter.Clone(""))
+                AccountFilter("What") = AccountFilter("Email")
+                AccountFilter.Remove("Email")
             End If
             ' Cached accounts are answered from the local cache rather than the device.
             If IsTrue(Device.GetProperty("Cached")) Then
-                Result = SearchCache(Device.Id, sType, FilterClone)
+                Result = SearchCache(Device.Id, sType, AccountFilter)
             Else
-                Result = Device.Search(sType, FilterClone)
+                Result = Device.Search(sType, AccountFilter)
             End If
 
             ' One successful account is enough for SUCCESS. NODATA is returned only when no
             ' account succeeded.
             If Result.Success Then
-                bDisplayName = True
+                bFound = True
                 DeviceName = Device.GetProperty("Name")
 
-                For Each Value As dbPacket In Result.Entities
+                For Each Found As dbPacket In Result.Entities
                     ' Entries are copied before tagging so the device's own results are not
                     ' altered.
-                    Value = Value.Clone("")
+                    Found = Found.Clone("")
                     ' DisplayName is computed before Id is rewritten with the device prefix.
-                    Value("DisplayName") = GetDisplayName(Value)
-                    Value("DeviceId") = Device.Id
-                    Value("DeviceName") = DeviceName
-                    Value("Id") = Device.Id & ":" & Value.Id
-                    Value("Icon") = "\Accounts\" & Device.Id & "\Icon16"
-                    If Value.HasValue("Photo") Then
+                    Found("DisplayName") = GetDisplayName(Found)
+                    Found("DeviceId") = Device.Id
+                    Found("DeviceName") = DeviceName
+                    Found("Id") = Device.Id & ":" & Found.Id
+                    Found("Icon") = "\Accounts\" & Device.Id & "\Icon16"
+                    If Found.HasValue("Photo") Then
                         ' Photo references get the device prefix so a later lookup can be routed
                         ' to the owning account.
-                        Value.Value("Photo") = Device.Id & ":" & Value.Value("Photo")
+                        Found.Value("Photo") = Device.Id & ":" & Found.Value("Photo")
                     End If
 
-                    ResultEntities.Append(Value)
+                    ResultEntities.Append(Found)
                 Next
             End If
         Next
 
-        If bDisplayName Then
+        If bFound Then
             Search = New dbResult("SUCCESS", ResultPacket)
         Else
             Search = New dbResult("FAILURE", "NODATA")

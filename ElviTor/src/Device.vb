@@ -52,7 +52,7 @@ Partial Public Class Device
     ''' </summary>
     Public gShortDdi As Boolean = InStr(Command(), "-ShortDDI", CompareMethod.Text) > 0
     Public gUnhandledException As Boolean = False
-    Private mrSeachSync As Object = New Object
+    Private syncSearch As Object = New Object
     Private Shared m_Instance As New Device()
 
     Public Event DeviceEvent As IDevice.DeviceEventEventHandler Implements IDevice.DeviceEvent
@@ -121,7 +121,7 @@ cError:
 GoThrough:
         ' "*" means any connection, so it falls through to the state match below.
         If ConnectionId = "*" Then ConnectionId = ""
-        Dim oRet As Connection, oConn As dbPacket
+        Dim oConn As dbPacket
         ' A 32-character id is taken as a bare Guid and rewritten in the hyphenated form
         ' Guid.ToString gives (8-4-4-4-12, 36 characters), so it can equal the stored ids.
         ' Anything that does not parse is searched as given.
@@ -144,8 +144,7 @@ GoThrough:
                             State = ConnItem.Value("State", Nothing)
                             oConn = ConnItem.Clone("")
                             AddCallActions(oConn)
-                            oRet = New Connection(oConn)
-                            Return oRet
+                            Return New Connection(oConn)
                         ElseIf Len(ConnectionId) = 0 _
                                AndAlso (InStr(State & ",", ConnItem.Value("State", Nothing) & ",", CompareMethod.Text) Or Len(State) = 0) Then
                             ' one matching state requested
@@ -153,15 +152,13 @@ GoThrough:
                             State = ConnItem.Value("State", Nothing)
                             oConn = ConnItem.Clone("")
                             AddCallActions(oConn)
-                            oRet = New Connection(oConn)
-                            Return oRet
+                            Return New Connection(oConn)
                         End If
                     End If
                 End If
             Next
         End SyncLock
-        oRet = Nothing
-        Return oRet
+        Return Nothing
     End Function
 
     Public Function GetConnectionFromHostId(ByVal HostId As String) As Connection
@@ -171,7 +168,7 @@ cError:
         DealError(Err.Description & " @ GetConnectionFromHostId")
         Resume Next
 GoThrough:
-        Dim oRet As Connection, oConn As dbPacket
+        Dim oConn As dbPacket
         SyncLock Connections.SyncRoot
             For Each ConnItem As Connection In Connections
                 If Not ConnItem Is Nothing Then
@@ -181,16 +178,14 @@ GoThrough:
                             HostId = ConnItem.Id
                             oConn = ConnItem.Clone("")
                             AddCallActions(oConn)
-                            oRet = New Connection(oConn.Clone(""))
-                            Return oRet
+                            Return New Connection(oConn.Clone(""))
                         End If
                     End If
                 End If
             Next
         End SyncLock
         ' A miss here does not return Nothing, unlike GetConnection.
-        oRet = New Connection
-        Return oRet
+        Return New Connection
     End Function
 
     Public Property State As String Implements IDevice.State
@@ -204,8 +199,6 @@ GoThrough:
 
     Friend Function InitializeBase(ByVal Config As dbPacket) As dbResult
         ' Initialize for Endpoint
-        Dim oReturn As dbResult
-
         On Error GoTo cError
         GoTo GoThrough
 cError:
@@ -231,9 +224,7 @@ GoThrough:
         m_Id = m_Config.Value("Id", GetGuid(False))
         AppendLog("Initializing", "")
 
-        oReturn = New dbResult("SUCCESS")
-
-        Return oReturn
+        Return New dbResult("SUCCESS")
     End Function
 
     ''' <summary>
@@ -241,7 +232,7 @@ GoThrough:
     ''' numbering as ConnectionIndex. 0 or a value past the count returns Nothing.
     ''' </summary>
     Public Function GetConnection(ByRef iIndex As Integer) As Connection
-        Dim oRet As Connection, oConn As dbPacket, iCount As Integer
+        Dim oConn As dbPacket, iCount As Integer
         On Error GoTo cError
         GoTo GoThrough
 cError:
@@ -412,7 +403,7 @@ GoThrough:
         ' The comparison ignores case, so repeating the current state raises nothing and leaves
         ' availability unchanged.
         If m_State = UCase(sDeviceState) Then Exit Sub
-        Dim Vars As New dbPacket("Packet"), oConn As Connection
+        Dim Vars As New dbPacket("Packet")
         EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         Vars.Value("EventNo", Nothing) = EventNo
         Vars.Value("Event", Nothing) = "STATEUPDATE"
@@ -458,7 +449,7 @@ cError:
 GoThrough:
         ' Repeating the current agent state, in any case, raises no event.
         If m_AgentState = UCase(sAgentState) Then Exit Sub
-        Dim Vars As New dbPacket("Packet"), oConn As Connection
+        Dim Vars As New dbPacket("Packet")
         EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         Vars.Value("EventNo", Nothing) = EventNo
         Vars.Value("Event", Nothing) = "AGENTSTATEUPDATE"
