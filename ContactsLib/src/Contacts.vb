@@ -437,15 +437,15 @@ ERROR_LABEL:
             Dim imageBytes() As Byte = Convert.FromBase64String(sResult)
             Dim img As Image = Image.FromStream(New System.IO.MemoryStream(imageBytes))
 
-            Dim imgBipmap As New Bitmap(img)
+            Dim imgBitmap As New Bitmap(img)
 
-            If imgBipmap Is Nothing Then
+            If imgBitmap Is Nothing Then
                 Return Connect.Contacts.ErrorCode.Failure
             Else
                 ' GetHbitmap creates a new GDI bitmap; the caller owns the handle and must delete
                 ' it. The images it was made from are released here.
-                Dim hBitmap As Long = CLng(imgBipmap.GetHbitmap)
-                imgBipmap.Dispose()
+                Dim hBitmap As Long = CLng(imgBitmap.GetHbitmap)
+                imgBitmap.Dispose()
                 img.Dispose()
                 Return hBitmap
             End If

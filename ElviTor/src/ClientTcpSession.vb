@@ -103,8 +103,8 @@ Err_Handler:
 
     Private Sub AsyncConnect(ByVal state As Object)
         Dim iResult As dbResult
-        Dim x As TcpClient
-        Dim s As IAsyncResult
+        Dim oClient As TcpClient
+        Dim oConnect As IAsyncResult
         Dim trySocket As String
 
         Dim errMsg As String = "Could not connect: " & m_Server & ":" & m_Port
@@ -135,7 +135,7 @@ Err_Handler:
 
         Else
 
-            x = New TcpClient
+            oClient = New TcpClient
             System.Threading.Thread.Sleep(100)
 
 
@@ -167,22 +167,22 @@ Err_Handler:
             Common.DiagnosticsOutput("Connect", trySocket, "", "")
 
             ' Waits at most 10 seconds for the connect. Success is judged afterwards by
-            ' x.Connected.
+            ' oClient.Connected.
             SyncLock syConnect
-                s = x.BeginConnect(trySocket, m_Port, Nothing, Nothing)
-                s.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(10))
+                oConnect = oClient.BeginConnect(trySocket, m_Port, Nothing, Nothing)
+                oConnect.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(10))
             End SyncLock
 
-            If x.Connected Then
+            If oClient.Connected Then
                 ' EndConnect is only called once Connected is true.
-                x.EndConnect(s)
+                oClient.EndConnect(oConnect)
 
 
                 If SSL Then
                     If IgnoreSslErrors Then
-                        m_TLS = New SslStream(x.GetStream, False, AddressOf ValidationHandler)
+                        m_TLS = New SslStream(oClient.GetStream, False, AddressOf ValidationHandler)
                     Else
-                        m_TLS = New SslStream(x.GetStream, False)
+                        m_TLS = New SslStream(oClient.GetStream, False)
                     End If
                     ' m_Socket stays Nothing during the handshake. It is only set after the
                     ' handshake completes, so a failed handshake leaves no socket for Close.
@@ -201,7 +201,7 @@ Err_Handler:
                     End If
                 End If
 
-                m_Socket = x.Client
+                m_Socket = oClient.Client
 
                 If SSL Then
                     m_TLS.BeginRead(m_ByteBlock, 0, m_ByteBlock.Length, AddressOf DoSslDataReceive, m_TLS)
@@ -224,7 +224,7 @@ Err_Handler:
             End If
 
 ConnectFailed:
-            x.Client.Close()
+            oClient.Client.Close()
             m_Socket = Nothing
             iResult = New dbResult("FAILURE", "NOSESSION", errMsg)
             If Len(m_ConnReqId) Then

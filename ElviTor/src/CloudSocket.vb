@@ -13,8 +13,8 @@ Public Class CloudSocket
     Private m_Socket As ClientWebSocket = Nothing
     Private m_Closed As Boolean = False
 
-    Sub New(ByVal p1 As Object)
-        m_Session = p1
+    Sub New(ByVal oSession As TcpSession)
+        m_Session = oSession
     End Sub
 
     Public Function Connect(ByVal sServer As String) As Boolean

@@ -32,7 +32,7 @@ Public Class Entities
     ''' Handles "ADD", "UPDATE" and "REMOVE". Any other event type raises nothing.
     ''' </summary>
     Friend Sub HandleEvent(ByVal sEventType As String, ByVal xPacket As dbPacket)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
 
         Dim sId As String
@@ -68,7 +68,7 @@ Public Class Entities
                 ' UPDATE for an unknown Id adds the record and raises Added; an ADD for a
                 ' known Id merges it and raises Updated.
                 If _Entity Is Nothing Then
-                    Me.add(xPackets)
+                    Me.Add(xPackets)
                     _Entity = Me.Item(sId)
                     sEventType = "ADD"
                 Else
@@ -95,13 +95,13 @@ Public Class Entities
         End Select
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & "  @  Entities.HandleEvent")
         Resume Next
     End Sub
 
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
 
         ' MonitorId is cleared before Dispose(True) runs, so the server monitor is ended only
@@ -115,13 +115,13 @@ Error_Renamed:
         GC.SuppressFinalize(Me)
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & "  @  Entities.Dispose")
         Resume Next
     End Sub
 
     Private Overloads Sub Dispose(ByVal disposing As Boolean)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
 
         If Len(MonitorId) > 0 And Session IsNot Nothing Then
@@ -130,7 +130,7 @@ Error_Renamed:
         MonitorId = ""
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & "  @  Entities.Dispose2")
         Resume Next
     End Sub
@@ -138,7 +138,7 @@ Error_Renamed:
     'Return Entity with given Id
     Default Overloads Public ReadOnly Property Item(ByVal sId As String) As Entity
         Get
-            On Error GoTo Error_Renamed
+            On Error GoTo ErrorHandler
             On Error Resume Next
             Dim xNode As XmlElement
 
@@ -156,7 +156,7 @@ Error_Renamed:
             Return Nothing
 
             Exit Property
-Error_Renamed:
+ErrorHandler:
             Call DealError(Err().Description & "  @  Entities.Item2")
             Resume Next
         End Get
@@ -165,7 +165,7 @@ Error_Renamed:
     'Return an Entity with the given value for the given property
     Default Overloads Public ReadOnly Property Item(ByVal sName As String, ByVal sValue As String) As Entity
         Get
-            On Error GoTo Error_Renamed
+            On Error GoTo ErrorHandler
             On Error Resume Next
             Dim xNode As XmlElement
             Dim xChild As XmlElement
@@ -184,7 +184,7 @@ Error_Renamed:
             Return Nothing
 
             Exit Property
-Error_Renamed:
+ErrorHandler:
             Call DealError(Err().Description & "  @  Entities.Item3")
             Resume Next
         End Get
@@ -193,45 +193,45 @@ Error_Renamed:
     'Return an Entity that meet's the requirements of the given filter
     Default Overloads Public ReadOnly Property Item(ByVal Filter As dbFilter) As Entity
         Get
-            On Error GoTo Error_Renamed
+            On Error GoTo ErrorHandler
             On Error Resume Next
-            Dim WEntity As XmlElement
+            Dim xEntity As XmlElement
             Dim xChild As XmlElement
             Dim o As dbPacket
 
             If m_xNode Is Nothing Then Return Nothing
 
             SyncLock m_xNode
-                For Each WEntity In m_xNode.ChildNodes
+                For Each xEntity In m_xNode.ChildNodes
                     ' Every field in the filter must match, ignoring case. A record missing
                     ' any field is skipped. An empty filter returns the first record.
                     For Each o In Filter.SubPackets
-                        xChild = XmlHelper.GetElement(WEntity, o.Name, False)
+                        xChild = XmlHelper.GetElement(xEntity, o.Name, False)
                         If xChild Is Nothing Then GoTo NextNode
                         If UCase(xChild.InnerText) <> UCase(o.ToString()) Then GoTo NextNode
                     Next
 
-                    Return New Entity(New dbPacket(WEntity))
+                    Return New Entity(New dbPacket(xEntity))
 NextNode:
                 Next
             End SyncLock
             Return Nothing
 
             Exit Property
-Error_Renamed:
+ErrorHandler:
             Call DealError(Err().Description & "  @  Entities.Item4")
             Resume Next
         End Get
     End Property
 
     Public Overloads Sub Sort(ByVal sNodeName As String, Optional ByVal bAscending As Boolean = True)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
 
         MyBase.Sort(sNodeName, bAscending)
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & "  @  Entities.Sort")
         Resume Next
     End Sub
@@ -239,11 +239,11 @@ Error_Renamed:
     Public Sub FastSort(ByVal sNodeName As String, Optional ByVal bAscending As Boolean = True)
         ' Rebuilds the list from its text and replaces m_xNode with the new element, in its
         ' parent's tree where it has one. Sorting is by the element's text, so "10" comes before "9".
-        Dim Xdoc = Linq.XDocument.Parse(m_xNode.OuterXml)
-        Dim root As Linq.XElement = Xdoc.Root
-        Dim Xresult = From Xnodes In Xdoc.Root.Elements Order By Xnodes.Element(sNodeName).Value
-        root.ReplaceAll(From element In If(bAscending, Xresult, Xresult.Reverse) Select element)
-        Dim xSorted As XmlElement = XmlHelper.StringToElement(Xdoc.ToString)
+        Dim xDoc = Linq.XDocument.Parse(m_xNode.OuterXml)
+        Dim root As Linq.XElement = xDoc.Root
+        Dim xOrdered = From xItem In xDoc.Root.Elements Order By xItem.Element(sNodeName).Value
+        root.ReplaceAll(From element In If(bAscending, xOrdered, xOrdered.Reverse) Select element)
+        Dim xSorted As XmlElement = XmlHelper.StringToElement(xDoc.ToString)
         If m_xNode.ParentNode IsNot Nothing Then m_xNode.ParentNode.ReplaceChild(xSorted, m_xNode)
         m_xNode = xSorted
     End Sub

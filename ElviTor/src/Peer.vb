@@ -28,28 +28,28 @@ Module PeerGlobal
     ''' lookup, so the handlers run without holding it.
     ''' </summary>
     Public Sub ProcessPeerEvent(ByVal sPeerId As String, ByVal Packet As dbPacket)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
-        Dim _PeerMonitor As PeerMonitor = Nothing
+        Dim oMonitor As PeerMonitor = Nothing
 
         SyncLock PeerMonitorList
             If PeerMonitorList.ContainsKey(sPeerId) Then
-                _PeerMonitor = PeerMonitorList.Item(sPeerId)
+                oMonitor = PeerMonitorList.Item(sPeerId)
             End If
         End SyncLock
-        If _PeerMonitor Is Nothing Then Exit Sub
+        If oMonitor Is Nothing Then Exit Sub
 
-        If _PeerMonitor.PeersWithEvents Is Nothing Then Exit Sub
+        If oMonitor.PeersWithEvents Is Nothing Then Exit Sub
 
         Dim Peer As Peer
-        For Each Peer In _PeerMonitor.PeersWithEvents
+        For Each Peer In oMonitor.PeersWithEvents
             If Not Peer Is Nothing Then
                 Peer.HandleUpdateEvent(Packet)
             End If
         Next
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ ProcessPeerEvent")
         Resume Next
     End Sub
@@ -58,7 +58,7 @@ Error_Renamed:
     ''' Reads the Id back from the &lt;Id&gt; element of the queued "Monitor" command.
     ''' </summary>
     Private Sub PeerQueue_NextEvent(ByVal pEvent As dbPacket) Handles PeerQueue.NextEvent
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
         Dim sId As String
 
@@ -66,7 +66,7 @@ Error_Renamed:
         gCommonDevice.MonitorPeer(sId)
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ PeerQueue_NextEvent")
         Resume Next
     End Sub
@@ -96,11 +96,11 @@ Public Class Peer
     End Sub
 
     Public Sub New(ByVal oDevice As Interfaces.IDevicePeers, ByVal sId As String, Optional ByVal bWithEvents As Boolean = False)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
         Dim PeerNode As dbPacket
-        Dim xAssociation As PeerMonitor
-        Dim xIndex As Integer
+        Dim oMonitor As PeerMonitor
+        Dim iIndex As Integer
         Dim bNew As Boolean = False
 
         m_Device = oDevice
@@ -124,18 +124,18 @@ Public Class Peer
             If bWithEvents Then
                 SyncLock PeerMonitorList
                     If PeerMonitorList.ContainsKey(m_Id) Then
-                        xAssociation = PeerMonitorList.Item(sId)
+                        oMonitor = PeerMonitorList.Item(sId)
                     Else
-                        xAssociation = New PeerMonitor
-                        PeerMonitorList.Add(sId, xAssociation)
+                        oMonitor = New PeerMonitor
+                        PeerMonitorList.Add(sId, oMonitor)
                         bNew = True
                     End If
                     ' Count tracks how many Peer instances share this entry. Dispose relies on
                     ' it to decide when to unmonitor.
-                    xAssociation.Count += 1
-                    xIndex = UBound(xAssociation.PeersWithEvents) + 1
-                    ReDim Preserve xAssociation.PeersWithEvents(xIndex)
-                    xAssociation.PeersWithEvents(xIndex) = Me
+                    oMonitor.Count += 1
+                    iIndex = UBound(oMonitor.PeersWithEvents) + 1
+                    ReDim Preserve oMonitor.PeersWithEvents(iIndex)
+                    oMonitor.PeersWithEvents(iIndex) = Me
                     m_MonitorId = sId
                 End SyncLock
 
@@ -151,13 +151,13 @@ Public Class Peer
         End If
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ Peer_New")
         Resume Next
     End Sub
 
     Friend Sub HandleUpdateEvent(ByVal Packet As dbPacket)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
         Dim sChanges As String
 
@@ -175,7 +175,7 @@ Error_Renamed:
         End If
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ HandleUpdateEvent")
         Resume Next
     End Sub
@@ -188,7 +188,7 @@ Error_Renamed:
 
     Public ReadOnly Property Picture() As System.Drawing.Bitmap
         Get
-            On Error GoTo Error_Renamed
+            On Error GoTo ErrorHandler
             On Error Resume Next
             Dim State As Bitmap = Nothing
             Dim Availability As Bitmap = Nothing
@@ -210,7 +210,7 @@ Error_Renamed:
             Return State
 
             Exit Property
-Error_Renamed:
+ErrorHandler:
             Call DealError(Err().Description & " @ Peer.Picture")
             Resume Next
         End Get
@@ -218,33 +218,33 @@ Error_Renamed:
 
     Public ReadOnly Property Photo() As Bitmap
         Get
-            On Error GoTo Error_Renamed
+            On Error GoTo ErrorHandler
             On Error Resume Next
-            Dim _Photo As Bitmap = Nothing
+            Dim oPhoto As Bitmap = Nothing
 
-            _Photo = m_Device.GetPicture("Peer", m_Id)
-            If _Photo Is Nothing Then
+            oPhoto = m_Device.GetPicture("Peer", m_Id)
+            If oPhoto Is Nothing Then
                 ' Fallback image used when the device has no photo.
-                _Photo = My.Resources.Photo
+                oPhoto = My.Resources.Photo
             End If
-            Return _Photo
+            Return oPhoto
 
             Exit Property
-Error_Renamed:
+ErrorHandler:
             Call DealError(Err().Description & " @ Peer.Photo")
             Resume Next
         End Get
     End Property
 
     Private Sub m_Device_PeerEvent(ByVal Packet As dbPacket) Handles m_Device.PeerEvent
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
 
         ' Dispatches by the packet's Id to all registered peers, not only to this instance.
         Call ProcessPeerEvent(Packet.Value("Id"), Packet)
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ m_Device_PeerEvent")
         Resume Next
     End Sub
@@ -258,7 +258,7 @@ Error_Renamed:
 
     ' IDisposable
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         On Error Resume Next
         Dim bUnmonitor As Boolean = False
 
@@ -268,19 +268,19 @@ Error_Renamed:
 
             If Len(m_Id) > 0 And m_bWithEvents Then
                 SyncLock PeerMonitorList
-                    Dim _PeerMonitor As PeerMonitor
+                    Dim oMonitor As PeerMonitor
 
                     If PeerMonitorList.ContainsKey(m_Id) Then
-                        _PeerMonitor = PeerMonitorList.Item(m_Id)
+                        oMonitor = PeerMonitorList.Item(m_Id)
 
-                        _PeerMonitor.Count -= 1
+                        oMonitor.Count -= 1
                         ' This peer leaves the list, so no more updates are merged into it.
-                        For i As Integer = 1 To UBound(_PeerMonitor.PeersWithEvents)
-                            If _PeerMonitor.PeersWithEvents(i) Is Me Then _PeerMonitor.PeersWithEvents(i) = Nothing
+                        For i As Integer = 1 To UBound(oMonitor.PeersWithEvents)
+                            If oMonitor.PeersWithEvents(i) Is Me Then oMonitor.PeersWithEvents(i) = Nothing
                         Next
                         ' The last Peer for an Id removes the entry. Unmonitoring then happens
                         ' outside the lock.
-                        If _PeerMonitor.Count <= 0 Then
+                        If oMonitor.Count <= 0 Then
                             PeerMonitorList.Remove(m_Id)
                             If Len(m_MonitorId) > 0 And m_Device IsNot Nothing Then
                                 bUnmonitor = True
@@ -302,7 +302,7 @@ Error_Renamed:
         Me.disposedValue = True
 
         Exit Sub
-Error_Renamed:
+ErrorHandler:
         Call DealError(Err().Description & " @ Peer_Dispose")
         Resume Next
     End Sub

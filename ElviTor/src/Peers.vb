@@ -28,7 +28,7 @@ eh:
 
     Public Function Add(ByVal sPeerId As String, Optional ByVal bWithEvents As Boolean = False) As dbResult
 
-        Dim PPeer As Peer
+        Dim oPeer As Peer
         On Error GoTo eh
         GoTo DoIt
 eh:
@@ -38,19 +38,18 @@ DoIt:
 
         SyncLock m_Dictionary
             If m_Dictionary.ContainsKey(sPeerId) Then Return New dbResult("FAILURE", "DUPLICATE")
-            PPeer = New Peer(sPeerId, bWithEvents)
+            oPeer = New Peer(sPeerId, bWithEvents)
             ' A peer that is not Valid is never stored.
-            If Not PPeer.Valid Then Return New dbResult("FAILURE", "NOENTITY")
+            If Not oPeer.Valid Then Return New dbResult("FAILURE", "NOENTITY")
 
-            Dim Id As String = PPeer.Id
-            m_Dictionary.Add(sPeerId, PPeer)
+            m_Dictionary.Add(sPeerId, oPeer)
 
         End SyncLock
 
 
         ' Only peers added with bWithEvents forward their updates to this list's Updated event.
         If bWithEvents Then
-            AddHandler PPeer.Updated, AddressOf HandleUpdateEvent
+            AddHandler oPeer.Updated, AddressOf HandleUpdateEvent
         End If
 
         Return New dbResult("SUCCESS")
@@ -103,13 +102,13 @@ eh:
         DealError(Err.Description & " @ HandleUpdateEvent")
         Resume Next
 DoIt:
-        Dim _Peer As Peer
+        Dim oPeer As Peer
 
         ' An empty change list, or a peer already removed, raises nothing.
         If Len(sChanges) > 0 Then
-            _Peer = Me.Item(Id)
-            If Not _Peer Is Nothing Then
-                RaiseEvent Updated(Id, _Peer, sChanges)
+            oPeer = Me.Item(Id)
+            If Not oPeer Is Nothing Then
+                RaiseEvent Updated(Id, oPeer, sChanges)
             End If
         End If
     End Sub
@@ -123,9 +122,9 @@ eh:
         DealError(Err.Description & " @ Dispose")
         Resume Next
 DoIt:
-        Dim P As Peer
-        For Each P In m_Dictionary.Values
-            If Not P Is Nothing Then P.Dispose()
+        Dim oPeer As Peer
+        For Each oPeer In m_Dictionary.Values
+            If Not oPeer Is Nothing Then oPeer.Dispose()
         Next
 
         GC.SuppressFinalize(Me)
@@ -141,7 +140,7 @@ Public Class EventQueue
     ''' <summary>
     ''' Starts unsignalled, so the worker waits until the first packet is enqueued.
     ''' </summary>
-    Dim qmMaster As New ManualResetEvent(False)  ' allow this async queue to enter a paused state
+    Dim mrQueued As New ManualResetEvent(False)  ' allow this async queue to enter a paused state
     Dim Synch_Lock = New Object  ' needed for a single threaded lock
 
     Dim bQuit As Boolean = False
@@ -169,7 +168,7 @@ eh:
 DoIt:
 
         bQuit = True
-        qmMaster.Set()  ' release the queue worker to exit
+        mrQueued.Set()  ' release the queue worker to exit
 
     End Sub
 
@@ -182,7 +181,7 @@ eh:
         Resume Next
 DoIt:
         Do Until bQuit
-            qmMaster.WaitOne()     ' pause here until an event gets queued
+            mrQueued.WaitOne()     ' pause here until an event gets queued
             Packet = Nothing
 
             ' Dispose sets bQuit before signalling, so a woken worker stops here without dequeuing
@@ -193,7 +192,7 @@ DoIt:
                 Packet = qMaster.Dequeue
                 ' Reset happens under the same lock EnqueuePacket uses for Set, so a packet added
                 ' between the Dequeue and the Count check still leaves the event signalled.
-                If qMaster.Count = 0 Then qmMaster.Reset()
+                If qMaster.Count = 0 Then mrQueued.Reset()
             End SyncLock
 
             ' A CLOSEQUEUE command, in any letter case, ends the worker, and packets queued after
@@ -245,7 +244,7 @@ DoIt:
 
         SyncLock qMaster
             qMaster.Enqueue(Packet)
-            qmMaster.Set()     ' release the queue worker from its paused state
+            mrQueued.Set()     ' release the queue worker from its paused state
         End SyncLock
     End Sub
 

@@ -298,8 +298,8 @@ Send_Error:
         End If
 
         If m_Tag = "TLS" Or m_Tag = "WSS" Then
-            Dim byteface = System.Text.Encoding.UTF8.GetBytes(sData)
-            Dim length = byteface.Length
+            bBytes = System.Text.Encoding.UTF8.GetBytes(sData)
+            Dim length = bBytes.Length
             Dim meta = New Byte(3) {}
             meta(0) = &H82 ' &HFIN &HOpcode
             meta(1) = Int(length / 65536)
@@ -310,7 +310,7 @@ Send_Error:
                 iSendError = -1
             Else
                 SyncLock m_TLS
-                    m_TLS.Write(byteface, 0, byteface.Length)
+                    m_TLS.Write(bBytes, 0, bBytes.Length)
                 End SyncLock
             End If
             If iSendError <> 0 Then
@@ -717,7 +717,7 @@ DoSslDataReceive_Error:
     Friend Overridable Sub OnMalformed(ByVal sData As String)
     End Sub
 
-    Friend Overridable Sub OnReceive(ByVal m_ByteBlock As Byte(), ByVal iLength As Integer)
+    Friend Overridable Sub OnReceive(ByVal Bytes As Byte(), ByVal iLength As Integer)
     End Sub
 
     Friend Overridable Sub OnReceive(ByVal Packet As dbPacket)

@@ -164,9 +164,9 @@ L0:
 L1:
         Dim Output As String = ""
         If XmlElement() Is Nothing Then Return ""
-        Dim iAttr As System.Xml.XmlAttribute
-        For Each iAttr In XmlElement.Attributes
-            Output &= sParent & "!" & iAttr.Name & "=" & iAttr.Value & ", "
+        Dim xAttr As System.Xml.XmlAttribute
+        For Each xAttr In XmlElement.Attributes
+            Output &= sParent & "!" & xAttr.Name & "=" & xAttr.Value & ", "
         Next
         ' Loop through all subpackets and get output
         Dim oPacket As dbPacket
@@ -223,9 +223,9 @@ L1:
         If XmlElement() Is Nothing Then Return ""
         ' A null translator falls back to the untranslated output.
         If tTranslate Is Nothing Then Return DebugOutput(sParent)
-        Dim iAttr As System.Xml.XmlAttribute
-        For Each iAttr In XmlElement.Attributes
-            Output = Output & sParent & "!" & tTranslate.Translate(iAttr.Name) & "=" & iAttr.Value & ", "
+        Dim xAttr As System.Xml.XmlAttribute
+        For Each xAttr In XmlElement.Attributes
+            Output = Output & sParent & "!" & tTranslate.Translate(xAttr.Name) & "=" & xAttr.Value & ", "
         Next
 
         ' Loop through all subpackets and get output
@@ -318,7 +318,7 @@ L1:
             If Len(sField) = 0 Then Return ""
             If sField = "@" Then sField = ""
             Dim Packet As dbPacket = SubPacket(sField, False)
-            If Packet.m_xNode Is Nothing = True And Packet.m_xNode Is Nothing = True Then
+            If Packet.m_xNode Is Nothing Then
                 ' A missing field returns the default, or an empty string when there is none.
                 If oDefaultOrForce Is Nothing Then Return ""
                 Return oDefaultOrForce
@@ -386,8 +386,7 @@ L0:
             Resume Next
 L1:
             ' Empty inner text gives an empty array.
-            Dim Values() As Byte = Convert.FromBase64String(InnerText)
-            Return Values
+            Return Convert.FromBase64String(InnerText)
         End Get
         Set(ByVal value As Byte())
             On Error GoTo L0
@@ -452,7 +451,7 @@ L1:
         If m_xNode Is Nothing Then Exit Sub
 
         bDone = True
-        Dim bRemove As Boolean
+        Dim bSwap As Boolean
         Dim bCareAboutNodeName As Boolean = Len(sNodeName) > 0
         ' When sorting by Inner Text, use ToDouble otherwise we get "21" following "211"
         ' Instead sort "2" then "1" followed by "11" then "21"
@@ -464,7 +463,7 @@ L1:
             bDone = False
             cycle = cycle + 1
             For i = 1 To (m_xNode.ChildNodes.Count() - 1)
-                bRemove = False
+                bSwap = False
                 ' If you are sorting by elementname, it can be slow
                 If bCareAboutNodeName Then
                     If bSortByInnerText Or bSortByInnerNumber Then
@@ -479,7 +478,7 @@ L1:
                     ' move toward the front in either direction.
                     If n1 Is Nothing Then
                     ElseIf n2 Is Nothing Then
-                        bRemove = (Len(n1.InnerText) > 0)
+                        bSwap = (Len(n1.InnerText) > 0)
                     ElseIf n1.NodeType <> Xml.XmlNodeType.Element Then
                     ElseIf n2.NodeType <> Xml.XmlNodeType.Element Then
                     ElseIf bSortByInnerNumber Then
@@ -490,25 +489,25 @@ L1:
                         If Not IsNumeric(n1.InnerText) And Not IsNumeric(n2.InnerText) Then
                             GoTo otext
                         ElseIf bAscending Then
-                            If Not IsNumeric(n1.InnerText) Then bRemove = True
+                            If Not IsNumeric(n1.InnerText) Then bSwap = True
                             If Val(n1.InnerText) > Val(n2.InnerText) Then
-                                bRemove = True
+                                bSwap = True
                             End If
                         Else
-                            If Not IsNumeric(n2.InnerText) Then bRemove = True
+                            If Not IsNumeric(n2.InnerText) Then bSwap = True
                             If Val(n1.InnerText) < Val(n2.InnerText) Then
-                                bRemove = True
+                                bSwap = True
                             End If
                         End If
-                    ElseIf bSortByInnerText = False Or 1 = 1 Then
+                    Else
                         If bAscending Then
 otext:
                             If StrComp(n1.InnerText, n2.InnerText, CompareMethod.Text) > 0 Then
-                                bRemove = True
+                                bSwap = True
                             End If
                         Else
                             If StrComp(n1.InnerText, n2.InnerText, CompareMethod.Text) < 0 Then
-                                bRemove = True
+                                bSwap = True
                             End If
                         End If
                     End If
@@ -516,12 +515,12 @@ otext:
                     If bAscending Then
                         ' This mode compares every child node by name, text nodes included,
                         ' case-insensitively.
-                        bRemove = StrComp(m_xNode.ChildNodes(i - 1).Name, m_xNode.ChildNodes(i).Name, CompareMethod.Text) > 0
+                        bSwap = StrComp(m_xNode.ChildNodes(i - 1).Name, m_xNode.ChildNodes(i).Name, CompareMethod.Text) > 0
                     Else
-                        bRemove = StrComp(m_xNode.ChildNodes(i - 1).Name, m_xNode.ChildNodes(i).Name, CompareMethod.Text) < 0
+                        bSwap = StrComp(m_xNode.ChildNodes(i - 1).Name, m_xNode.ChildNodes(i).Name, CompareMethod.Text) < 0
                     End If
                 End If
-                If bRemove Then
+                If bSwap Then
                     ' InsertAfter moves child i-1 to just after child i, which swaps the pair in
                     ' the live ChildNodes list, so the next comparison already sees the new order.
                     m_xNode.InsertAfter(m_xNode.ChildNodes(i - 1), m_xNode.ChildNodes(i))
@@ -636,7 +635,7 @@ L1:
         Dim Lines() As String
         Dim sProperty As String
         Dim sParts() As String
-        Dim Sub1 As System.Xml.XmlElement
+        Dim xChild As System.Xml.XmlElement
         ' Height=23.3472,Uri=http://localhost:2840/ActionQueue.aspx,ExternalId=b99f4e70-c19d-4265-b9b3-b8a68ef06c53,Enabled=1
         Lines = Split(sValues, ",")
         ' Entries take the form Name=Value, and "||" inside a value stands for a comma. Empty
@@ -649,12 +648,12 @@ L1:
                 If UCase(sParts(0)) = "INNERTEXT" Then
                     InnerText = sParts(1)
                 Else
-                    Sub1 = XmlHelper.CreateElement(Replace(WordsOnly(Trim(sParts(0)), False), ",", "_"))
+                    xChild = XmlHelper.CreateElement(Replace(WordsOnly(Trim(sParts(0)), False), ",", "_"))
                     If sParts.Length() < 2 Then
                     Else
-                        Sub1.InnerText = Replace(sParts(1), "||", ",")
+                        xChild.InnerText = Replace(sParts(1), "||", ",")
                     End If
-                    Append(Sub1)
+                    Append(xChild)
                 End If
             End If
         Next
@@ -877,9 +876,9 @@ L0:
         DealError(Err.Description & "  @  FromJson")
         Resume Next
 L1:
-        Dim Temp As New dbPacket
-        ParseJson(sJson, "", Temp)
-        Return Temp
+        Dim Packet As New dbPacket
+        ParseJson(sJson, "", Packet)
+        Return Packet
     End Function
 
     ''' <summary>

@@ -116,10 +116,10 @@ ErrorHandler:
                 Dim i As System.Collections.IEnumerator
                 i = m_xNode.ChildNodes.GetEnumerator
                 While i.MoveNext
-                    Dim m_xItem As System.Xml.XmlElement = i.Current
-                    Dim m_xId As System.Xml.XmlElement = XmlHelper.GetElement(m_xItem, "Id")
-                    If m_xId IsNot Nothing AndAlso UCase(m_xId.InnerText) = sId Then
-                        Item = New dbPacket(m_xItem)
+                    Dim xItem As System.Xml.XmlElement = i.Current
+                    Dim xId As System.Xml.XmlElement = XmlHelper.GetElement(xItem, "Id")
+                    If xId IsNot Nothing AndAlso UCase(xId.InnerText) = sId Then
+                        Item = New dbPacket(xItem)
                         Return Item
                     End If
                 End While
@@ -146,12 +146,12 @@ ErrorHandler:
                 Dim i As System.Collections.IEnumerator
                 i = m_xNode.ChildNodes.GetEnumerator
                 While i.MoveNext
-                    Dim m_xKey As System.Xml.XmlElement
-                    Dim EItem As System.Xml.XmlElement = i.Current
-                    m_xKey = XmlHelper.GetElement(EItem, sKey)
-                    If m_xKey IsNot Nothing Then
-                        If UCase(m_xKey.InnerText) = sValue Then
-                            Item = New dbPacket(EItem)
+                    Dim xKey As System.Xml.XmlElement
+                    Dim xItem As System.Xml.XmlElement = i.Current
+                    xKey = XmlHelper.GetElement(xItem, sKey)
+                    If xKey IsNot Nothing Then
+                        If UCase(xKey.InnerText) = sValue Then
+                            Item = New dbPacket(xItem)
                             Return Item
                         End If
                     End If
@@ -209,18 +209,18 @@ ErrorHandler:
         If m_xNode Is Nothing Then
             m_xNode = XmlHelper.CreateElement("Packet")
         End If
-        Dim sid As String = UCase(Packet.Id)
+        Dim sId As String = UCase(Packet.Id)
         SyncLock m_xNode
             i = m_xNode.ChildNodes.GetEnumerator
             While i.MoveNext
-                Dim m_xItem, m_xId As System.Xml.XmlElement
-                m_xItem = i.Current
-                m_xId = XmlHelper.GetElement(m_xItem, "Id")
-                If m_xId IsNot Nothing Then
-                    If UCase(m_xId.InnerText) = sid Then
+                Dim xItem, xId As System.Xml.XmlElement
+                xItem = i.Current
+                xId = XmlHelper.GetElement(xItem, "Id")
+                If xId IsNot Nothing Then
+                    If UCase(xId.InnerText) = sId Then
                         ' The match is replaced by a clone, as the append below inserts one, so
                         ' another list holding Packet keeps it.
-                        m_xNode.ReplaceChild(Packet.XmlElement.Clone, m_xItem)
+                        m_xNode.ReplaceChild(Packet.XmlElement.Clone, xItem)
                         ' Leaving the SyncLock block by Exit Sub still releases the lock.
                         Exit Sub
                     End If
@@ -242,18 +242,18 @@ ErrorHandler:
         If m_xNode Is Nothing Then
             Return False
         End If
-        Dim m_xId As System.Xml.XmlElement
+        Dim xId As System.Xml.XmlElement
         Dim i As System.Collections.IEnumerator
         sId = UCase(sId)
         SyncLock m_xNode
             i = m_xNode.ChildNodes.GetEnumerator
             While i.MoveNext
-                Dim m_xItem As System.Xml.XmlElement = i.Current
-                m_xId = XmlHelper.GetElement(m_xItem, "Id")
-                If m_xId IsNot Nothing AndAlso UCase(m_xId.InnerText) = sId Then
+                Dim xItem As System.Xml.XmlElement = i.Current
+                xId = XmlHelper.GetElement(xItem, "Id")
+                If xId IsNot Nothing AndAlso UCase(xId.InnerText) = sId Then
                     ' Returning straight after RemoveChild keeps the enumerator from advancing
                     ' over the changed child list. Only the first matching ID is removed.
-                    m_xNode.RemoveChild(m_xItem)
+                    m_xNode.RemoveChild(xItem)
                     Return True
                 End If
             End While

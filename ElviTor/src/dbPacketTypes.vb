@@ -538,7 +538,7 @@ Public Class dbRow : Inherits dbPacket
       On Error GoTo ErrorHandler
       ' An assignment that leaves the value equal is not recorded, so Changed stays False when
       ' every set repeats the current value.
-      If CType(Me.Value(sField, oDefault), Object) <> newValue Then
+      If Me.Value(sField, oDefault) <> newValue Then
         MyBase.Value(sField, oDefault) = newValue
         ' The text compare makes names case-insensitive, so "price" after "Price" is not added a
         ' second time.

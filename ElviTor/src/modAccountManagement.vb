@@ -485,14 +485,14 @@ ErrorHandler:
         acct.Id = pConfig.Value("Id")
         acct.Disabled = IsTrue(pConfig.Value("Disabled"))
 
-        Dim iResult As dbResult = acct.Initialize(pConfig)
+        acct.Initialize(pConfig)
 
-        Dim L As Integer
+        Dim iIndex As Integer
         SyncLock m_SyncRoot
             ' The first Add gets index 1, because slot 0 already exists.
-            L = UBound(m_Accounts) + 1
-            ReDim Preserve m_Accounts(L)
-            m_Accounts(L) = acct
+            iIndex = UBound(m_Accounts) + 1
+            ReDim Preserve m_Accounts(iIndex)
+            m_Accounts(iIndex) = acct
         End SyncLock
 
         Return acct
