@@ -26,102 +26,102 @@ Partial Public Class Device
 
     Public Function Initialize(ByVal Config As dbPacket) As dbResult Implements IDevice.Initialize
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
-        Dim Col As New AccountManagement
+        Dim oAccount As Interfaces.IDevice
+        Dim colAccounts As New AccountManagement
         Dim vAccountNames As String
-        Dim cur As dbPacket
-        Dim tmp As dbPacket
+        Dim xAccount As dbPacket
+        Dim xSorted As dbPacket
         Dim vValue As String
 
         vAccountNames = ""
 
-        tmp = Config.Clone
+        xSorted = Config.Clone
 
         m_Config = Config.Clone
 
-        tmp.Sort("Sort", True)
+        xSorted.Sort("Sort", True)
 
-        For Each v In Col
-            If v Is Nothing Then
+        For Each oAccount In colAccounts
+            If oAccount Is Nothing Then
                 Continue For
             End If
 
-            vAccountNames = vAccountNames & v.Id & ","
-        Next v
+            vAccountNames = vAccountNames & oAccount.Id & ","
+        Next oAccount
 
-        For Each cur In tmp.SubPackets
-            If Len(cur.Id) = 0 Or Len(cur.Value("ShortName")) = 0 Then
+        For Each xAccount In xSorted.SubPackets
+            If Len(xAccount.Id) = 0 Or Len(xAccount.Value("ShortName")) = 0 Then
                 Continue For
             End If
 
-            v = Col(cur.Id)
-            If v IsNot Nothing Then
+            oAccount = colAccounts(xAccount.Id)
+            If oAccount IsNot Nothing Then
                 ' If the account type behind this id has changed, the old instance is unhooked and
                 ' dropped, and a new one is created from the config below.
-                If UCase(v.GetProperty("ShortName")) <> UCase(cur.Value("ShortName")) Then
-                    Accounts.Remove(cur.Id)
-                    RemoveHandler v.DeviceEvent, AddressOf Account_DeviceEvent
-                    RemoveHandler v.PendingEvent, AddressOf Account_PendingEvent
-                    If TypeOf v Is IDevicePeers Then
-                        RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+                If UCase(oAccount.GetProperty("ShortName")) <> UCase(xAccount.Value("ShortName")) Then
+                    Accounts.Remove(xAccount.Id)
+                    RemoveHandler oAccount.DeviceEvent, AddressOf Account_DeviceEvent
+                    RemoveHandler oAccount.PendingEvent, AddressOf Account_PendingEvent
+                    If TypeOf oAccount Is IDevicePeers Then
+                        RemoveHandler DirectCast(oAccount, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
                     End If
-                    If TypeOf v Is IDeviceMeeting Then
-                        RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                    If TypeOf oAccount Is IDeviceMeeting Then
+                        RemoveHandler DirectCast(oAccount, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
                     End If
-                    v = Nothing
+                    oAccount = Nothing
                 End If
             End If
 
-            If v IsNot Nothing Then
-                v.Initialize(cur)
-                v.Disabled = IsTrue(cur.Value("Disabled"))
+            If oAccount IsNot Nothing Then
+                oAccount.Initialize(xAccount)
+                oAccount.Disabled = IsTrue(xAccount.Value("Disabled"))
             Else
-                v = Col.Add(cur.Value("ShortName"), cur)
-                If v Is Nothing Then
+                oAccount = colAccounts.Add(xAccount.Value("ShortName"), xAccount)
+                If oAccount Is Nothing Then
                     Continue For
                 End If
             End If
 
             ' Striking the id off the list marks the account as still configured. Ids left in the
             ' list afterwards are removed from the collection below.
-            vAccountNames = Replace(vAccountNames, cur.Id & ",", "", 1, -1, CompareMethod.Text)
+            vAccountNames = Replace(vAccountNames, xAccount.Id & ",", "", 1, -1, CompareMethod.Text)
 
             ' Each handler is removed before it is added, so calling Initialize again leaves
             ' exactly one subscription per event.
-            RemoveHandler v.DeviceEvent, AddressOf Account_DeviceEvent
-            AddHandler v.DeviceEvent, AddressOf Account_DeviceEvent
-            RemoveHandler v.PendingEvent, AddressOf Account_PendingEvent
-            AddHandler v.PendingEvent, AddressOf Account_PendingEvent
-            If TypeOf v Is IDevicePeers Then
-                RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
-                AddHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+            RemoveHandler oAccount.DeviceEvent, AddressOf Account_DeviceEvent
+            AddHandler oAccount.DeviceEvent, AddressOf Account_DeviceEvent
+            RemoveHandler oAccount.PendingEvent, AddressOf Account_PendingEvent
+            AddHandler oAccount.PendingEvent, AddressOf Account_PendingEvent
+            If TypeOf oAccount Is IDevicePeers Then
+                RemoveHandler DirectCast(oAccount, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+                AddHandler DirectCast(oAccount, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
             End If
-            If TypeOf v Is IDeviceMeeting Then
-                RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
-                AddHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+            If TypeOf oAccount Is IDeviceMeeting Then
+                RemoveHandler DirectCast(oAccount, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                AddHandler DirectCast(oAccount, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
             End If
 
         Next
 
-        For Each v In Accounts
-            v.SetProperty("Translation", m_Translate)
-            v.SetProperty("devCommon", Me)
-        Next v
+        For Each oAccount In Accounts
+            oAccount.SetProperty("Translation", m_Translate)
+            oAccount.SetProperty("devCommon", Me)
+        Next oAccount
 
         ' Replace leaves Nothing once it has struck the last id; this makes the list text again.
         vAccountNames = vAccountNames & ""
         For Each vValue In vAccountNames.Split(",")
             If Len(vValue) > 0 Then
-                v = Col(vValue)
-                Col.Remove(vValue)
+                oAccount = colAccounts(vValue)
+                colAccounts.Remove(vValue)
                 ' Unhooked as one whose type changed, so nothing more of it reaches this object.
-                RemoveHandler v.DeviceEvent, AddressOf Account_DeviceEvent
-                RemoveHandler v.PendingEvent, AddressOf Account_PendingEvent
-                If TypeOf v Is IDevicePeers Then
-                    RemoveHandler DirectCast(v, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
+                RemoveHandler oAccount.DeviceEvent, AddressOf Account_DeviceEvent
+                RemoveHandler oAccount.PendingEvent, AddressOf Account_PendingEvent
+                If TypeOf oAccount Is IDevicePeers Then
+                    RemoveHandler DirectCast(oAccount, IDevicePeers).PeerEvent, AddressOf Account_PeerEvent
                 End If
-                If TypeOf v Is IDeviceMeeting Then
-                    RemoveHandler DirectCast(v, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
+                If TypeOf oAccount Is IDeviceMeeting Then
+                    RemoveHandler DirectCast(oAccount, IDeviceMeeting).MeetingEvent, AddressOf Account_MeetingEvent
                 End If
             End If
         Next
@@ -132,7 +132,7 @@ ErrorHandler:
     End Function
     Private Sub RecalcState()
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
+        Dim oAccount As Interfaces.IDevice
         Dim i As Integer
         Dim l As Integer
         Dim vState As String
@@ -143,8 +143,8 @@ ErrorHandler:
         ' The account with the lowest rank sets the overall state: RINGING 1, HELD 2, OFFHOOK 3,
         ' ONHOOK 4, MISSING 5, anything else 9. For example, ONHOOK, HELD and RINGING accounts
         ' give RINGING. With no accounts, or only unrecognised states, the result stays UNKNOWN.
-        For Each v In Accounts("IDevice")
-            Select Case UCase(v.State)
+        For Each oAccount In Accounts("IDevice")
+            Select Case UCase(oAccount.State)
                 Case "HELD"
                     i = 2
                 Case "MISSING"
@@ -159,10 +159,10 @@ ErrorHandler:
                     i = 9
             End Select
             If i < l Then
-                vState = UCase(v.State)
+                vState = UCase(oAccount.State)
                 l = i
             End If
-        Next v
+        Next oAccount
 
         PostStateEvent(vState, "")
         Exit Sub
@@ -182,14 +182,14 @@ ErrorHandler:
     End Function
     Private Sub DoMonitorPeer(ByVal sId As String)
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
+        Dim oAccount As Interfaces.IDevice
         Dim xPacket As dbPacket
 
-        v = GetDevice(sId)
-        If TypeOf v Is IDevicePeers Then
+        oAccount = GetDevice(sId)
+        If TypeOf oAccount Is IDevicePeers Then
             ' Everything after the first colon is the peer id on that account, so "dev1:alice"
             ' passes "alice". An id without a colon passes an empty string.
-            DirectCast(v, IDevicePeers).MonitorPeer(Mid(sId, InStr(sId & ":", ":") + 1))
+            DirectCast(oAccount, IDevicePeers).MonitorPeer(Mid(sId, InStr(sId & ":", ":") + 1))
             Exit Sub
         End If
         ' When no peer-capable account owns the id, the peer event is posted straight from the
@@ -211,10 +211,10 @@ ErrorHandler:
     End Function
     Sub DoUnmonitorPeer(ByVal sId As String)
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
-        v = GetDevice(sId)
-        If TypeOf v Is IDevicePeers Then
-            DirectCast(v, IDevicePeers).UnmonitorPeer(Mid(sId, InStr(sId & ":", ":") + 1))
+        Dim oAccount As Interfaces.IDevice
+        oAccount = GetDevice(sId)
+        If TypeOf oAccount Is IDevicePeers Then
+            DirectCast(oAccount, IDevicePeers).UnmonitorPeer(Mid(sId, InStr(sId & ":", ":") + 1))
         End If
         Exit Sub
 ErrorHandler:
@@ -249,7 +249,7 @@ ErrorHandler:
     Public Function Load() As dbResult Implements IDevice.Load
         On Error GoTo ErrorHandler
         Dim rResult As dbResult
-        Dim v As Interfaces.IDevice
+        Dim oAccount As Interfaces.IDevice
         Dim lResult As New dbResult("SUCCESS")
         Dim vDeviceIds As String
         Dim vContactDeviceIds As String
@@ -314,37 +314,37 @@ ErrorHandler:
         ' Frequency of any cached contact account, with a floor of 30. For example, frequencies 60
         ' and 20 give 30.
         m_CacheMins = 24 * 60
-        For Each v In Accounts("IDevice")
+        For Each oAccount In Accounts("IDevice")
             ' This is cleared before each account so a flag raised during this account's Load is
             ' not blamed on the next one.
             gUnhandledException = False     'lets the underlying device flag an unhandled exception that it could not catch with On Error GoTo
             ' Cached accounts are not loaded here and count as successful.
-            If IsTrue(v.GetProperty("Cached")) Then
+            If IsTrue(oAccount.GetProperty("Cached")) Then
                 rResult = New dbResult("SUCCESS")
             Else
-                rResult = v.Load()
+                rResult = oAccount.Load()
             End If
             ' Only the last failing account is reported, because later failures overwrite lResult.
             ' The loop still goes on to load the remaining accounts.
             If rResult Is Nothing Or gUnhandledException Then
-                lResult = New dbResult("FAILURE", "UNDERLYING", v.GetProperty("Name") & ": Unhandled Exception")
+                lResult = New dbResult("FAILURE", "UNDERLYING", oAccount.GetProperty("Name") & ": Unhandled Exception")
             ElseIf Len(rResult.ErrorCode) > 0 AndAlso rResult.ErrorCode <> "NOERROR" Then
-                lResult = New dbResult("FAILURE", rResult.ErrorCode, v.GetProperty("Name") & ": " & rResult.ErrorText)
+                lResult = New dbResult("FAILURE", rResult.ErrorCode, oAccount.GetProperty("Name") & ": " & rResult.ErrorText)
             Else
-                vDeviceIds = vDeviceIds & v.Id & ","
+                vDeviceIds = vDeviceIds & oAccount.Id & ","
                 ' An account configured as MAINDEVICE always becomes the main device. Otherwise
                 ' the first telephony account that loaded is used.
-                If UCase(v.GetProperty("ConfigName")) = "MAINDEVICE" Then
-                    vMainDevice = v.Id
+                If UCase(oAccount.GetProperty("ConfigName")) = "MAINDEVICE" Then
+                    vMainDevice = oAccount.Id
                 End If
-                If TypeOf v Is IDeviceTelephony Then
-                    If Len(vMainDevice) = 0 Then vMainDevice = v.Id
+                If TypeOf oAccount Is IDeviceTelephony Then
+                    If Len(vMainDevice) = 0 Then vMainDevice = oAccount.Id
                 End If
-                If TypeOf v Is IDeviceContacts Then
-                    If IsTrue(v.GetProperty("Cached")) Then
-                        vContactDeviceIds = vContactDeviceIds & v.Id & ","
+                If TypeOf oAccount Is IDeviceContacts Then
+                    If IsTrue(oAccount.GetProperty("Cached")) Then
+                        vContactDeviceIds = vContactDeviceIds & oAccount.Id & ","
                         vFound = True
-                        cFreq = m_Config.Value("!" & v.Id & "\Frequency", 60)
+                        cFreq = m_Config.Value("!" & oAccount.Id & "\Frequency", 60)
                         If cFreq < 30 Then cFreq = 30
                         m_CacheMins = Min(m_CacheMins, cFreq)
                     End If
@@ -417,7 +417,7 @@ ErrorHandler:
 
     Public Function Unload() As dbResult Implements IDevice.Unload
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
+        Dim oAccount As Interfaces.IDevice
         Dim vKey As String
         Dim vKeys As String
         Dim vValue As String
@@ -425,14 +425,14 @@ ErrorHandler:
         ' Only slot 0 is left, and it is never used by the refresh loop in Load.
         Connections = New Connection(0) {}
 
-        For Each v In Accounts("IDevice")
-            If v IsNot Nothing Then
+        For Each oAccount In Accounts("IDevice")
+            If oAccount IsNot Nothing Then
                 vKeys = ""
                 ' Monitored peers of this account are those whose key starts with its id. The keys
                 ' are gathered first and removed after the enumeration, all under the lock.
                 SyncLock PeerMonitorList
                     For Each vKey In PeerMonitorList.Keys
-                        If Left(vKey, Len(v.Id)) = v.Id Then
+                        If Left(vKey, Len(oAccount.Id)) = oAccount.Id Then
                             vKeys = vKeys & vKey & ","
                         End If
                     Next
@@ -442,10 +442,10 @@ ErrorHandler:
                         End If
                     Next
                 End SyncLock
-                v.Unload()
-                v = Nothing
+                oAccount.Unload()
+                oAccount = Nothing
             End If
-        Next v
+        Next oAccount
 
         m_CacheThread = 0
         m_ActiveConnectionId = ""
@@ -460,43 +460,43 @@ ErrorHandler:
 
     Public Function GetPicture(ByVal sPicture As String, ByVal sRef As String) As Image Implements IDevice.GetPicture
         On Error GoTo ErrorHandler
-        Dim v As Interfaces.IDevice
+        Dim oAccount As Interfaces.IDevice
         ' Only the part before the first dot picks the case, so "Photo.48" is handled as PHOTO.
         Select Case UCase(Left(sPicture, InStr(sPicture & ".", ".") - 1))
             Case "ICON", "ICON16"
                 If UCase(sRef) = "AMBIGUOUS" Then Return My.Resources.ContactMultiple16
 
-                v = GetDevice(sRef)
-                If v Is Nothing Then
+                oAccount = GetDevice(sRef)
+                If oAccount Is Nothing Then
                     Return My.Resources.Blank1
                 End If
-                Return v.GetPicture("Icon16", Mid(sRef, InStr(sRef & ":", ":") + 1))
+                Return oAccount.GetPicture("Icon16", Mid(sRef, InStr(sRef & ":", ":") + 1))
 
             Case "ICON32"
                 If UCase(sRef) = "AMBIGUOUS" Then Return My.Resources.ContactMultiple16
 
-                v = GetDevice(sRef)
-                If v Is Nothing Then
+                oAccount = GetDevice(sRef)
+                If oAccount Is Nothing Then
                     Return My.Resources.Blank1
                 End If
-                Return v.GetPicture("Icon32", Mid(sRef, InStr(sRef & ":", ":") + 1))
+                Return oAccount.GetPicture("Icon32", Mid(sRef, InStr(sRef & ":", ":") + 1))
 
             Case "PEER", "PHOTO"
                 Dim pPicture As Image
                 Dim vSize As Integer
 
-                v = GetDevice(sRef)
-                If v IsNot Nothing Then
+                oAccount = GetDevice(sRef)
+                If oAccount IsNot Nothing Then
                     sRef = Mid(sRef, InStr(sRef & ":", ":") + 1)
                 Else
                     ' When the reference is not a device id, a PHOTO-capable device is looked up
                     ' for the full reference.
-                    v = GetDevice("PHOTO", sRef)
+                    oAccount = GetDevice("PHOTO", sRef)
                 End If
-                If v Is Nothing Then Return Nothing
+                If oAccount Is Nothing Then Return Nothing
                 If Len(sRef) = 0 Then Return Nothing
 
-                pPicture = v.GetPicture(sPicture, sRef)
+                pPicture = oAccount.GetPicture(sPicture, sRef)
                 If pPicture IsNot Nothing Then
                     Return pPicture
                 End If
@@ -509,7 +509,7 @@ ErrorHandler:
                     If Left(sRef, 3) = "#$#" Then
                         pPicture = GetBasicThumbnail(Mid(sRef, 4))
                     Else
-                        pPicture = v.GetPicture("Photo", sRef)
+                        pPicture = oAccount.GetPicture("Photo", sRef)
                     End If
                     If vSize > 0 AndAlso pPicture IsNot Nothing Then
                         pPicture = GetThumbnailImage(pPicture, vSize)
