@@ -103,7 +103,7 @@ ERROR_LABEL:
         End If
 
         If m_Process Is Nothing Then
-            xEvent = "<Event><Result>Failure</Result><ErrorCode>" & CStr(-1) & "</ErrorCode></Event>"
+            xEvent = "<Event><Result>Failure</Result><ErrorCode>" & CStr(Connect.Contacts.ErrorCode.Failure) & "</ErrorCode></Event>"
             GoTo COMPLETE
         End If
 
@@ -134,7 +134,7 @@ ERROR_LABEL:
         For i As Integer = 1 To 2
             xRes = Nothing
             xRes = Xml2Res(m_Contacts.GetAddressBooks())
-            If xRes IsNot Nothing AndAlso xRes("ErrorCode") <> "-4" Then _
+            If xRes IsNot Nothing AndAlso xRes("ErrorCode") <> CStr(Connect.Contacts.ErrorCode.NotReady) Then _
                 Exit For
             Thread.Sleep(4000)
         Next

@@ -12,7 +12,7 @@ Herr:
 Hok:
         SyncLock dbSynchs
             ' A duplicate id makes Add throw, which is reported through DealError.
-            dbsynchs.Add(sID, MrEvent)
+            dbSynchs.Add(sId, mrEvent)
         End SyncLock
     End Sub
     Public Sub AddSynchResult(ByVal sId As String, ByVal Result As dbResult)
@@ -39,11 +39,11 @@ Herr:
         Resume Next
 Hok:
         SyncLock dbSynchs
-            Dim dSynch As dbSynch = dbsynchs(sID)
-            dbsynchs.Remove(sID)
+            Dim dSynch As dbSynch = dbSynchs(sId)
+            dbSynchs.Remove(sId)
             ' Setting the event after removal wakes any caller still waiting, so it does not
             ' block on a request that will never get a result.
-            dSynch.MrEvent.Set()
+            dSynch.mrEvent.Set()
         End SyncLock
     End Sub
     Friend Class dbSynch
