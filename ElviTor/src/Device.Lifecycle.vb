@@ -133,34 +133,34 @@ ErrorHandler:
     Private Sub RecalcState()
         On Error GoTo ErrorHandler
         Dim oAccount As Interfaces.IDevice
-        Dim i As Integer
-        Dim l As Integer
+        Dim iRank As Integer
+        Dim iLowest As Integer
         Dim vState As String
 
         vState = "UNKNOWN"
 
-        l = 9
+        iLowest = 9
         ' The account with the lowest rank sets the overall state: RINGING 1, HELD 2, OFFHOOK 3,
         ' ONHOOK 4, MISSING 5, anything else 9. For example, ONHOOK, HELD and RINGING accounts
         ' give RINGING. With no accounts, or only unrecognised states, the result stays UNKNOWN.
         For Each oAccount In Accounts("IDevice")
             Select Case UCase(oAccount.State)
                 Case "HELD"
-                    i = 2
+                    iRank = 2
                 Case "MISSING"
-                    i = 5
+                    iRank = 5
                 Case "OFFHOOK"
-                    i = 3
+                    iRank = 3
                 Case "ONHOOK"
-                    i = 4
+                    iRank = 4
                 Case "RINGING"
-                    i = 1
+                    iRank = 1
                 Case Else
-                    i = 9
+                    iRank = 9
             End Select
-            If i < l Then
+            If iRank < iLowest Then
                 vState = UCase(oAccount.State)
-                l = i
+                iLowest = iRank
             End If
         Next oAccount
 
