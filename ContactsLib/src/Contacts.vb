@@ -181,7 +181,7 @@ ERROR_LABEL:
         Common.DealError(Err.Description & " @ ContactsLib.KeepAlive")
         Resume Next
 
-ERROR_LABEL2:
+IGNORE_ERROR:
         Resume Next
 
 NoErr:
@@ -201,7 +201,7 @@ LOOP_START:
 
         ' Errors from GetEvent are ignored here; a missing reply is treated as a lost connection
         ' below.
-        On Error GoTo ERROR_LABEL2
+        On Error GoTo IGNORE_ERROR
         xRes = Nothing
         If m_Contacts IsNot Nothing Then
             xRes = Xml2Res(m_Contacts.GetEvent())

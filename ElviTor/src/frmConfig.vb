@@ -40,7 +40,7 @@ Friend Class frmConfig
         Common.DealError(Err.Description & " @ devUC.frmConfig.OK_Click")
         Resume Next
     End Sub
-    Private Sub cancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Cancel.Click
+    Private Sub Cancel_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Cancel.Click
         On Error GoTo [Catch]
 
         ' ConfigTemp is left unchanged on cancel.
